@@ -1,0 +1,79 @@
+using System;
+using System.Net.Http;
+using System.Text;
+
+namespace MibeVan
+{
+    public class PruebaHttp
+    {
+        const string url_ace_ns = "http://licensing.example/";
+        const string url_ne_ns = "http://api.payroll-service.example/api/";
+        const string url_ace = "https://licensing.example/";
+        const string url_ne = "https://api.payroll-service.example/api/";
+
+        public static string ProbarHttp(string AppId, string mensaje)
+        {
+            using (HttpClient client = new HttpClient())
+            {
+                DateTime tActual = DateTime.Now;
+                var url = url_ace_ns;
+                if (AppId == "NExp") url = url_ne_ns;
+                client.BaseAddress = new Uri(url);
+                url = url + "AuthDevices/Prueba";
+
+                var datos = Encoding.Default.GetBytes(mensaje);
+                HttpContent content = new StringContent(Encoding.UTF8.GetString(datos), Encoding.UTF8, "application/json");
+                HttpResponseMessage response = client.PostAsync(url, content).Result;
+                if (response.IsSuccessStatusCode)
+                {
+                    var responseContent = response.Content.ReadAsStringAsync();
+                    responseContent.Wait();
+                    return responseContent.Result;
+                }
+                else
+                {
+                    var error = response.Content.ReadAsStringAsync();
+                    error.Wait();
+                    if (error != null)
+                    {
+                        return "Error: " + error.Result;
+                    }
+                }
+            }
+            return "Error 99";
+        }
+        public static string ProbarHttps(string AppId, string mensaje)
+        {
+            using (HttpClient client = new HttpClient())
+            {
+                DateTime tActual = DateTime.Now;
+                var url = url_ace;
+                if (AppId == "NExp") url = url_ne;
+                client.BaseAddress = new Uri(url);
+                url = url + "AuthDevices/Prueba";
+
+                var datos = Encoding.Default.GetBytes(mensaje);
+                HttpContent content = new StringContent(Encoding.UTF8.GetString(datos), Encoding.UTF8, "application/json");
+                HttpResponseMessage response = client.PostAsync(url, content).Result;
+                if (response.IsSuccessStatusCode)
+                {
+                    var responseContent = response.Content.ReadAsStringAsync();
+                    responseContent.Wait();
+                    return responseContent.Result;
+                }
+                else
+                {
+                    var error = response.Content.ReadAsStringAsync();
+                    error.Wait();
+                    if (error != null)
+                    {
+                        return "Error: " + error.Result;
+                    }
+                }
+            }
+            return "Error 99";
+        }
+
+
+    }
+}
