@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Runtime.InteropServices
 
 Module telviRex_Comun
 
@@ -9,7 +10,7 @@ Module telviRex_Comun
     ''' </summary>
     Public gsTexto As String
     'Archivos de inicio
-    Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+    Private Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpString As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Both INI calls use the W entry points, so values keep characters outside the ANSI code page.
     ''' </summary>
@@ -1371,5 +1372,35 @@ ErrH:
             Return sConstante & oGuid.ToString().Substring(sConstante.Length)
         End If
     End Function
+
+#Region "Archivos"
+    ''' <summary>"C:\a\b.xml" with "_00" gives "C:\a\b_00.xml".</summary>
+    Public Function pfw_Archivo_CambiaFin(ByVal sArchivo As String, ByVal sFin As String) As String
+        Dim sExt As String = IO.Path.GetExtension(sArchivo)
+        Return sArchivo.Substring(0, sArchivo.Length - sExt.Length) & sFin & sExt
+    End Function
+    Public Function pfw_Archivo_ExtCambia(ByVal sArchivo As String, ByVal sExt As String) As String
+        Return IO.Path.ChangeExtension(sArchivo, sExt)
+    End Function
+    ''' <summary>Returns True when the file could not be deleted.</summary>
+    Public Function pfw_Archivo_Eliminar(ByVal sArchivo As String) As Boolean
+        Try
+            If IO.File.Exists(sArchivo) Then IO.File.Delete(sArchivo)
+            Return False
+        Catch ex As Exception
+            Return True
+        End Try
+    End Function
+    ''' <summary>The program the system opens sArchivo with.</summary>
+    Public Function pfw_Archivo_Exe(ByVal sArchivo As String) As String
+        Dim sExe As String = Space(260)
+        FindExecutable(sArchivo, "", sExe)
+        Return Trim(sExe.Split(Chr(0))(0))
+    End Function
+    ''' <summary>Opens sArchivo with the program the system has for it.</summary>
+    Public Sub pfw_Archivo_Abrir(ByVal sArchivo As String)
+        Process.Start(New ProcessStartInfo(sArchivo) With {.UseShellExecute = True})
+    End Sub
+#End Region
 
 End Module
