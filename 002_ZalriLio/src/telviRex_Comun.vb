@@ -1403,4 +1403,43 @@ ErrH:
     End Sub
 #End Region
 
+#Region "Fechas"
+    ''' <summary>
+    ''' The date as text. Formats: "FSL" 15 de diciembre de 2026, "FC" 15/12/2026, "MES" diciembre,
+    ''' "FMA" diciembre 2026; "HC" after FSL/FC adds hh:mm and "HL" hh:mm:ss, with " - " before the
+    ''' hour when the format ends in "-". boMayuscula capitalizes the first letter.
+    ''' </summary>
+    Public Function pffFecha(ByVal fFecha As Date, ByVal sFormato As String, Optional ByVal boMayuscula As Boolean = False) As String
+        Dim oCultura As New Globalization.CultureInfo("es-MX")
+        Dim sSep As String = If(sFormato.EndsWith("-"), " - ", " ")
+        Dim sFmt As String = sFormato.TrimEnd("-"c)
+        Dim sHora As String = ""
+        If sFmt.EndsWith("HC") Then sHora = sSep & fFecha.ToString("HH:mm", oCultura)
+        If sFmt.EndsWith("HL") Then sHora = sSep & fFecha.ToString("HH:mm:ss", oCultura)
+        If sHora <> "" Then sFmt = sFmt.Substring(0, sFmt.Length - 2)
+        Dim sTexto As String
+        Select Case sFmt
+            Case "FSL"
+                sTexto = fFecha.ToString("d 'de' MMMM 'de' yyyy", oCultura)
+            Case "MES"
+                sTexto = fFecha.ToString("MMMM", oCultura)
+            Case "FMA"
+                sTexto = fFecha.ToString("MMMM yyyy", oCultura)
+            Case Else
+                sTexto = fFecha.ToString("dd/MM/yyyy", oCultura)
+        End Select
+        sTexto &= sHora
+        If boMayuscula Then sTexto = UCase(Left(sTexto, 1)) & Mid(sTexto, 2)
+        Return sTexto
+    End Function
+    ''' <summary>
+    ''' "fIni sSep fFin", each as pffFecha gives it; of the first date only its first iPalabras
+    ''' words are kept.
+    ''' </summary>
+    Public Function pffPeriodo(ByVal fIni As Date, ByVal fFin As Date, ByVal sFormato As String, ByVal iPalabras As Integer, ByVal sSep As String) As String
+        Dim sIni() As String = Split(pffFecha(fIni, sFormato, True), " ")
+        Return String.Join(" ", sIni.Take(iPalabras)) & sSep & pffFecha(fFin, sFormato)
+    End Function
+#End Region
+
 End Module
