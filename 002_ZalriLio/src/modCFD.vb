@@ -45,6 +45,13 @@ Module modCFD
 
         Try
             Select Case sOperacion
+                Case "MIBEVAN_Valida", "MIBEVAN_ValidaNE", "MIBEVAN_Clie", "MIBEVAN_Clientes", "MIBEVAN_Distribuidores", "MIBEVAN_Auth_Devices", "MIBEVAN_Auth_Companies"
+                    boError = pfMIBEVAN2(sOperacion, sError)
+                Case "MIBEVAN_Validar", "MIBEVAN_Enviar", "MIBEVAN_Solicitud"
+                    boError = pfMIBEVAN(sOperacion, sError)
+                Case "MIBEVAN_Solicita", "MIBEVAN_VerificaSolicitud"
+                    Dim enProceso As Boolean
+                    boError = pfACE_WSs(sOperacion, sError, enProceso)
                 Case Else
                     sError = "No se reconoce la operación: """ & sOperacion & """"
                     boError = True

@@ -9,11 +9,11 @@ namespace MibeVan
     {
         const string url_local = "https://localhost:5000/";
         const string url_ne_local = "http://localhost:5001/api/";
-        const string url_ace = "https://invoicing-service.example/";
-        const string url_ne = "https://payroll-service.example/api/";
+        static readonly string url_ace = System.Configuration.ConfigurationManager.AppSettings["MibeVan.Url"] ?? "https://invoicing-service.example/";
+        static readonly string url_ne = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlNE"] ?? "https://payroll-service.example/api/";
         //Sin SSL Url
-        const string url_ace_ns = "http://invoicing-service.example/";
-        const string url_ne_ns = "http://payroll-service.example/api/";
+        static readonly string url_ace_ns = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlHttp"] ?? "http://invoicing-service.example/";
+        static readonly string url_ne_ns = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlNEHttp"] ?? "http://payroll-service.example/api/";
 
         public static RespuestaDevices Validar(DevicesViewModel device)
         {

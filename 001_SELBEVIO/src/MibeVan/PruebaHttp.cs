@@ -6,10 +6,10 @@ namespace MibeVan
 {
     public class PruebaHttp
     {
-        const string url_ace_ns = "http://licensing.example/";
-        const string url_ne_ns = "http://api.payroll-service.example/api/";
-        const string url_ace = "https://licensing.example/";
-        const string url_ne = "https://api.payroll-service.example/api/";
+        static readonly string url_ace_ns = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlHttp"] ?? "http://licensing.example/";
+        static readonly string url_ne_ns = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlNEHttp"] ?? "http://api.payroll-service.example/api/";
+        static readonly string url_ace = System.Configuration.ConfigurationManager.AppSettings["MibeVan.Url"] ?? "https://licensing.example/";
+        static readonly string url_ne = System.Configuration.ConfigurationManager.AppSettings["MibeVan.UrlNE"] ?? "https://api.payroll-service.example/api/";
 
         public static string ProbarHttp(string AppId, string mensaje)
         {
