@@ -45,6 +45,12 @@ Module modCFD
 
         Try
             Select Case sOperacion
+                Case "PDF"
+                    boError = pfPDF_CreaFactura(sError)
+                Case "ConstanciaRetencion"
+                    boError = pfPDF_ConstanciaRetencion(sError)
+                Case "Solicitud"
+                    boError = pfPDF_Solicitud(sError)
                 Case Else
                     sError = "No se reconoce la operación: """ & sOperacion & """"
                     boError = True
@@ -60,6 +66,13 @@ Module modCFD
         End If
         pfaProcesoCerrar()
         Return boError
+    End Function
+
+    ''' <summary>A number written in the ini; blank or not a number is 0.</summary>
+    Public Function CVDoble(ByVal sValor As String) As Double
+        Dim dValor As Double
+        If Not Double.TryParse(sValor, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dValor) Then dValor = 0
+        Return dValor
     End Function
 
     ''' <summary>Reads (boGuardar False) or stores (True) a folder of the program under Opciones/sClave.</summary>
@@ -97,6 +110,12 @@ Module modCFD
         If Not boMostrarProceso Then Return
         If boTitulo Then pfaProcesoForma().Text = sTexto Else pfaProcesoForma().lbEstado.Text = sTexto
         Application.DoEvents()
+    End Sub
+
+    ''' <summary>As (sTexto, dPorc), with sTexto also as the window's title when boTitulo is set.</summary>
+    Public Sub pfaProceso(ByVal sTexto As String, ByVal dPorc As Double, ByVal boTitulo As Boolean)
+        If boTitulo Then pfaProceso(sTexto, True)
+        pfaProceso(sTexto, dPorc)
     End Sub
 
     ''' <summary>As (sTexto, dPorc), adding the line to sArchivoLog when bLog is set.</summary>

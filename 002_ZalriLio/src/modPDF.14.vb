@@ -138,7 +138,7 @@ Partial Module modPDF
         dLeft = dIniIzq
         ' White is painted first, so brushFondo lands on white and not on whatever is already at
         ' that spot.
-        gfx.DrawRectangle(Brushes.White, New XRect(dLeft, dUbicY, dAnchoMax, dRenglon))
+        gfx.DrawRectangle(XBrushes.White, New XRect(dLeft, dUbicY, dAnchoMax, dRenglon))
         gfx.DrawRectangle(brushFondo, New XRect(dLeft, dUbicY, dAnchoMax, dRenglon))
 
         For iCol = 1 To lTotCols

@@ -456,7 +456,7 @@ Partial Module modPDF
     ''' Prints the MELVONOR-SCI addenda as a three-column grid of label/value pairs read from one INI
     ''' value.
     ''' </summary>
-    Private Sub pfPDF_Addenda_MELVONOR(ByVal pdfDoc As PdfDocument, _
+    Private Sub pfPDF_Addenda_SANMINA(ByVal pdfDoc As PdfDocument, _
                                         ByRef pdfPagina As PdfPage, _
                                         ByRef gfx As XGraphics, _
                                         ByVal gfxPrev As XGraphics, _

@@ -352,7 +352,7 @@ Partial Module modPDF
         dIniIzqLoc = dIniIzq
         ' White goes down first, so a translucent brushFondo shows over white and not over
         ' whatever is already on the page.
-        gfx.DrawRectangle(Brushes.White, New XRect(dIniIzqLoc, dUbicY, dAnchoMax, dAltoCell))
+        gfx.DrawRectangle(XBrushes.White, New XRect(dIniIzqLoc, dUbicY, dAnchoMax, dAltoCell))
         gfx.DrawRectangle(brushFondo, New XRect(dIniIzqLoc, dUbicY, dAnchoMax, dAltoCell))
         For i1 As Long = 1 To iCntColumnas
 

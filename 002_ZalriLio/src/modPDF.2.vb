@@ -3,6 +3,7 @@ Imports PdfSharp.Fonts
 Imports PdfSharp.Pdf
 Imports PdfSharp.Drawing
 Imports System.IO '<--- StreamWriter
+Imports IO = System.IO
 Imports ACE_CFDI
 
 Partial Module modPDF
@@ -1618,7 +1619,7 @@ Partial Module modPDF
         ' ACE/ErrorGuardarPDF000, 001 and so on. The next attempts try UbicACE\Facturas\PDF,
         ' then gsPathApp\Facturas\PDF, then the last name once more; an exception on that
         ' final attempt leaves this function.
-        sNombreArchivoPDF = pfPDF_NombreArchivo(gsPathApp, sNomArchivo & ".pdf", True, iIntento)
+        sNombreArchivoPDF = pfPDF_NombreArchivo(gsPathApp, sNomArchivo, True, iIntento)
         pfwIni_Guardar(sArchivoIni, "ACE", "Avance", String.Format("PDF - Guardar PDF localmente ({0})", sNombreArchivoPDF), True)
         Try
             documento.Save(sNombreArchivoPDF)

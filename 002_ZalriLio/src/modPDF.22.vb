@@ -1,18 +1,11 @@
 Imports System.Runtime.InteropServices
+Imports IO = System.IO
 Imports PdfSharp
 Imports PdfSharp.Drawing
 Imports PdfSharp.Drawing.Layout
 Imports PdfSharp.Pdf
 
 Partial Module modPDF
-
-    ''' <summary>
-    ''' Native export; if the DLL or entry point can't be loaded, the call throws, which is what
-    ''' sends pfPDF_CBB to its fallback folder.
-    ''' </summary>
-    <DllImport("QRCodeLib.dll", EntryPoint:="FastQRCode")>
-    Private Sub FastQRCode(texto As String, FileName As String)
-    End Sub
 
     Private Function pfPDF_Impresion(sCampo As String, ByRef dUbicX As Double, dUbicY As Double, dAncho As Double, dAlto As Double _
                                      , iAlineacion1 As Long, iAlineacionV As Long _

@@ -1,5 +1,6 @@
 Imports System.Data.OleDb
 Imports System.IO
+Imports IO = System.IO
 Imports PdfSharp
 Imports PdfSharp.Drawing
 Imports PdfSharp.Pdf

@@ -32,7 +32,7 @@ Partial Module modPDF
         sNom = pfwIni_Leer(sArchivoIni, "PDF", "NomArchivo", "")
         If sNom = "" Then
             sNom = gsPathApp & sNomArchivo
-            sNom = sNom & sNomArchivo & ".pdf"
+            sNom = sNom & ".pdf"
         End If
         sError = "Error al cargar los datos iniciales de la exportación"
         Dim sTitulo As String = pfwIni_Leer(sArchivoIni, "PDF", "Programa", "")

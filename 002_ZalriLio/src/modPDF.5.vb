@@ -208,7 +208,7 @@ Partial Module modPDF
         Blue = Val("&H" & Mid(HexColor, 5, 2))
 
         Dim oBrush As XBrush
-        oBrush = New XSolidBrush(System.Drawing.Color.FromArgb(CInt(Blue), CInt(Green), CInt(Red)))
+        oBrush = New XSolidBrush(XColor.FromArgb(CInt(Blue), CInt(Green), CInt(Red)))
 
         ConvertToRbg = oBrush
 

@@ -3,11 +3,9 @@ Imports PdfSharp.Drawing
 Imports PdfSharp.Pdf
 Imports PdfSharp.Drawing.Layout
 
-Module modPDF
+Partial Module modPDF
     
     ' Bloque de variables y constantes
-    Private dEspaciado As Double
-    Private sMilesF As String
     
     Private Sub pfPDF_Nomina_11(ByVal pdfDoc As PdfDocument, ByRef pdfPagina As PdfPage, ByRef gfx As XGraphics, ByVal gfxPrev As XGraphics,
                                ByRef dUbicY As Double, ByVal dIniIzq As Double, ByVal dAnchoMax As Double, ByVal iLetra As Long, ByVal fFact As Date,

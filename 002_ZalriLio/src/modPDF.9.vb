@@ -144,7 +144,7 @@ Partial Module modPDF
         For iC = 0 To iConceptos - 1
             sValor = pfwIni_LeerGrupo(sArchivoIni, "CONCEPTO", "ComplAA" & Format(iC, "00"), "")
             If sValor <> "" Then
-                sValores = Split(sValor, "||", , vbText)
+                sValores = Split(sValor, "||", , vbTextCompare)
                 iR = 0
                 ' Each segment is a tag followed by a fixed number of fields. A known tag skips
                 ' its fields plus itself, and any other element is skipped one at a time. A record
@@ -271,7 +271,7 @@ Partial Module modPDF
         sError = "Error al exportar los datos del complemento de INE"
 
         sValor = pfwIni_LeerGrupo(sArchivoIni, "Complementos", "INE", "")
-        sValores = Split(sValor, "||", , vbText)
+        sValores = Split(sValor, "||", , vbTextCompare)
 
         font = New XFont("Arial", iLetra, XFontStyle.Regular)
         fontB = New XFont("Arial", iLetra, XFontStyle.Bold)

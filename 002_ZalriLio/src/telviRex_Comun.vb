@@ -1442,4 +1442,98 @@ ErrH:
     End Function
 #End Region
 
+#Region "Números y textos"
+    ''' <summary>
+    ''' The number as text. Formats: "MilesF" + decimals: thousands and that many decimals
+    ''' ("MilesF2": 1,234.50); with "MilesF0" + decimals (PDF/ManejaCeros = "ceros") no zero stands
+    ''' left of the point (0.5 gives .50). "Miles" + decimals as "MilesF". "DEC" + decimals: no
+    ''' thousands, up to that many decimals. "%" + decimals (+ letter): the fraction as a percentage
+    ''' (0.5 with "%2E" gives 50.00%). iAncho above 0 pads the text on the left to that width.
+    ''' </summary>
+    Public Function pffNum(ByVal dValor As Double, ByVal sFormato As String, ByVal iAncho As Integer) As String
+        Dim oCultura As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Dim sDig As String = New String(sFormato.Where(Function(c) Char.IsDigit(c)).ToArray())
+        Dim iDec As Integer = If(sDig = "", 2, CInt(Right(sDig, 1)))
+        Dim sCeros As String = New String("0"c, iDec)
+        Dim sRes As String
+        If sFormato.StartsWith("DEC") Then
+            sRes = dValor.ToString("0." & New String("#"c, iDec), oCultura)
+        ElseIf sFormato.StartsWith("%") Then
+            sRes = (dValor * 100).ToString("0." & sCeros, oCultura) & "%"
+        ElseIf sFormato.StartsWith("MilesF0") AndAlso sDig.Length > 1 Then
+            sRes = dValor.ToString("#,###." & sCeros, oCultura)
+        Else
+            sRes = dValor.ToString("#,##0." & sCeros, oCultura)
+        End If
+        Return sRes.PadLeft(iAncho)
+    End Function
+
+    ''' <summary>The state's name from its SAT key (c_Estado: AGU, BCN ... ZAC); "" for another key.</summary>
+    Public Function pfc_ClaveEstado(ByVal sClave As String, ByVal sFormato As String) As String
+        Dim sEstados() As String = Split("AGU|Aguascalientes|BCN|Baja California|BCS|Baja California Sur|CAM|Campeche|CHP|Chiapas|" &
+            "CHH|Chihuahua|CMX|Ciudad de México|DIF|Ciudad de México|COA|Coahuila de Zaragoza|COL|Colima|DUR|Durango|GUA|Guanajuato|" &
+            "GRO|Guerrero|HID|Hidalgo|JAL|Jalisco|MEX|México|MIC|Michoacán de Ocampo|MOR|Morelos|NAY|Nayarit|NLE|Nuevo León|OAX|Oaxaca|" &
+            "PUE|Puebla|QUE|Querétaro|ROO|Quintana Roo|SLP|San Luis Potosí|SIN|Sinaloa|SON|Sonora|TAB|Tabasco|TAM|Tamaulipas|" &
+            "TLA|Tlaxcala|VER|Veracruz de Ignacio de la Llave|YUC|Yucatán|ZAC|Zacatecas", "|")
+        For i As Integer = 0 To sEstados.Length - 2 Step 2
+            If sEstados(i) = UCase(Trim(sClave)) Then Return sEstados(i + 1)
+        Next
+        Return ""
+    End Function
+
+    ''' <summary>Each word capitalized, but "de", "del", "la", "las", "los" and "y" after the first.</summary>
+    Public Function NCase(ByVal sTexto As String) As String
+        Dim sPal() As String = Split(StrConv(sTexto, VbStrConv.ProperCase), " ")
+        For i As Integer = 1 To sPal.Length - 1
+            If Array.IndexOf({"De", "Del", "La", "Las", "Los", "Y"}, sPal(i)) >= 0 Then sPal(i) = LCase(sPal(i))
+        Next
+        Return Join(sPal, " ")
+    End Function
+
+    ''' <summary>An 11-digit social security number as 12-34-56-7890-1; anything else as given.</summary>
+    Public Function CS_IMSS(ByVal sNSS As String) As String
+        Dim s As String = Trim(sNSS)
+        If s.Length <> 11 OrElse Not s.All(Function(c) Char.IsDigit(c)) Then Return sNSS
+        Return s.Substring(0, 2) & "-" & s.Substring(2, 2) & "-" & s.Substring(4, 2) & "-" & s.Substring(6, 4) & "-" & s.Substring(10)
+    End Function
+
+    ''' <summary>
+    ''' The amount in words: "MIL DOSCIENTOS TREINTA Y CUATRO PESOS 56/100 M.N."; with boUSD
+    ''' "... DÓLARES 56/100 USD"; another currency code gives "... 56/100 EUR".
+    ''' </summary>
+    Public Function CS_Cantidad_Letra(ByVal dTotal As Double, ByVal boUSD As Boolean, ByVal sMoneda As String) As String
+        Dim dRed As Decimal = Math.Round(CDec(Math.Abs(dTotal)), 2, MidpointRounding.AwayFromZero)
+        Dim lEntero As Long = CLng(Decimal.Truncate(dRed))
+        Dim iCent As Integer = CInt((dRed - lEntero) * 100)
+        Dim boPesos As Boolean = Not boUSD AndAlso (sMoneda = "" Or sMoneda = "MXN")
+        Dim sRes As String = If(lEntero = 0, "CERO", CS_Letras(lEntero))
+        If lEntero > 0 AndAlso lEntero Mod 1000000 = 0 Then sRes &= " DE"
+        If boUSD Then sRes &= If(lEntero = 1, " DÓLAR", " DÓLARES")
+        If boPesos Then sRes &= If(lEntero = 1, " PESO", " PESOS")
+        Return sRes & " " & Format(iCent, "00") & "/100 " & If(boUSD, "USD", If(boPesos, "M.N.", sMoneda))
+    End Function
+
+    Private Function CS_Letras(ByVal n As Long) As String
+        Dim sUni() As String = Split(",UN,DOS,TRES,CUATRO,CINCO,SEIS,SIETE,OCHO,NUEVE,DIEZ,ONCE,DOCE,TRECE,CATORCE,QUINCE,DIECISÉIS,DIECISIETE," &
+            "DIECIOCHO,DIECINUEVE,VEINTE,VEINTIÚN,VEINTIDÓS,VEINTITRÉS,VEINTICUATRO,VEINTICINCO,VEINTISÉIS,VEINTISIETE,VEINTIOCHO,VEINTINUEVE", ",")
+        Dim sDec() As String = Split(",,,TREINTA,CUARENTA,CINCUENTA,SESENTA,SETENTA,OCHENTA,NOVENTA", ",")
+        Dim sCen() As String = Split(",CIENTO,DOSCIENTOS,TRESCIENTOS,CUATROCIENTOS,QUINIENTOS,SEISCIENTOS,SETECIENTOS,OCHOCIENTOS,NOVECIENTOS", ",")
+        Dim sRes As String
+        If n >= 1000000 Then
+            sRes = If(n \ 1000000 = 1, "UN MILLÓN", CS_Letras(n \ 1000000) & " MILLONES") & " " & CS_Letras(n Mod 1000000)
+        ElseIf n >= 1000 Then
+            sRes = If(n \ 1000 = 1, "MIL", CS_Letras(n \ 1000) & " MIL") & " " & CS_Letras(n Mod 1000)
+        ElseIf n = 100 Then
+            sRes = "CIEN"
+        ElseIf n > 100 Then
+            sRes = sCen(CInt(n \ 100)) & " " & CS_Letras(n Mod 100)
+        ElseIf n >= 30 Then
+            sRes = sDec(CInt(n \ 10)) & If(n Mod 10 > 0, " Y " & sUni(CInt(n Mod 10)), "")
+        Else
+            sRes = sUni(CInt(n))
+        End If
+        Return sRes.Trim()
+    End Function
+#End Region
+
 End Module
