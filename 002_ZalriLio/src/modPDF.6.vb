@@ -390,6 +390,8 @@ Partial Module modPDF
             '12 - para la imagen, obtendra los valores en puntos
             Dim dPuntoAncho As Double = Logo.PointWidth
             Dim dPuntoAlto As Double = Logo.PointHeight
+            ' Mono's libgdiplus reads every BMP at 0 dpi, an infinite size; GDI+ takes 96 dpi then.
+            If Logo.HorizontalResolution = 0 Then dPuntoAncho = Logo.PixelWidth * 0.75 : dPuntoAlto = Logo.PixelHeight * 0.75
             Dim dEscala As Double = 0
             Dim dAltoMax As Double = (dUbicY_Maxima - dUbicY_Inicial)
             If dPuntoAncho > dAnchoLogo Then
@@ -432,6 +434,7 @@ Partial Module modPDF
                 Logo = XImage.FromFile(sLogo2)
                 dPuntoAncho = Logo.PointWidth
                 dPuntoAlto = Logo.PointHeight
+                If Logo.HorizontalResolution = 0 Then dPuntoAncho = Logo.PixelWidth * 0.75 : dPuntoAlto = Logo.PixelHeight * 0.75
                 If dPuntoAncho > dAnchoLogo Then
                     dEscala = dAnchoLogo / dPuntoAncho
                     dPuntoAncho = dAnchoLogo

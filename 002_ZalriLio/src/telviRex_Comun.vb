@@ -1444,28 +1444,28 @@ ErrH:
 
 #Region "Números y textos"
     ''' <summary>
-    ''' The number as text. Formats: "MilesF" + decimals: thousands and that many decimals
-    ''' ("MilesF2": 1,234.50); with "MilesF0" + decimals (PDF/ManejaCeros = "ceros") no zero stands
-    ''' left of the point (0.5 gives .50). "Miles" + decimals as "MilesF". "DEC" + decimals: no
-    ''' thousands, up to that many decimals. "%" + decimals (+ letter): the fraction as a percentage
-    ''' (0.5 with "%2E" gives 50.00%). iAncho above 0 pads the text on the left to that width.
+    ''' The number as text, "." for decimals. "MilesF" + n: thousands and 2 to n decimals
+    ''' ("MilesF8": 1,064.28 and 0.123456); "MilesF0" + n (PDF/ManejaCeros = "ceros"): the same
+    ''' with no zero left of the point (.50). "Miles" + n: thousands and n decimals. "DEC" + n: up
+    ''' to n decimals, no thousands. "%" + n (+ letter): the fraction as a percentage with n
+    ''' decimals (0.5 with "%2E" gives 50.00%). iAncho above 0 pads the text on the left to it.
     ''' </summary>
     Public Function pffNum(ByVal dValor As Double, ByVal sFormato As String, ByVal iAncho As Integer) As String
-        Dim oCultura As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         Dim sDig As String = New String(sFormato.Where(Function(c) Char.IsDigit(c)).ToArray())
         Dim iDec As Integer = If(sDig = "", 2, CInt(Right(sDig, 1)))
-        Dim sCeros As String = New String("0"c, iDec)
-        Dim sRes As String
+        Dim sFijos As String = New String("0"c, Math.Min(iDec, 2)) & New String("#"c, Math.Max(iDec - 2, 0))
+        Dim sMascara As String
         If sFormato.StartsWith("DEC") Then
-            sRes = dValor.ToString("0." & New String("#"c, iDec), oCultura)
+            sMascara = "0." & New String("#"c, iDec)
         ElseIf sFormato.StartsWith("%") Then
-            sRes = (dValor * 100).ToString("0." & sCeros, oCultura) & "%"
-        ElseIf sFormato.StartsWith("MilesF0") AndAlso sDig.Length > 1 Then
-            sRes = dValor.ToString("#,###." & sCeros, oCultura)
+            dValor *= 100
+            sMascara = "0." & New String("0"c, iDec)
+        ElseIf sFormato.StartsWith("MilesF") Then
+            sMascara = If(sDig.Length > 1 AndAlso sDig.StartsWith("0"), "#,###.", "#,##0.") & sFijos
         Else
-            sRes = dValor.ToString("#,##0." & sCeros, oCultura)
+            sMascara = "#,##0." & New String("0"c, iDec)
         End If
-        Return sRes.PadLeft(iAncho)
+        Return (dValor.ToString(sMascara, Globalization.CultureInfo.InvariantCulture) & If(sFormato.StartsWith("%"), "%", "")).PadLeft(iAncho)
     End Function
 
     ''' <summary>The state's name from its SAT key (c_Estado: AGU, BCN ... ZAC); "" for another key.</summary>
