@@ -15,13 +15,6 @@ Partial Module modCFD
         Return CInt(CVDoble(pfwIni_Leer(sIni, sSeccion, sClave, "")))
     End Function
 
-    ''' <summary>The number in sTexto; blank or not a number is 0.</summary>
-    Public Function CVDoble(ByVal sTexto As String) As Double
-        Dim dValor As Double
-        If Double.TryParse(sTexto, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, dValor) Then Return dValor
-        Return 0
-    End Function
-
     Private Function pfCartaPorte_Cargar(ByVal sIni As String, ByVal sSeccion As String, ByVal sIndice As String, ByVal sCampos As String,
                                          ByRef sTitulos() As String, ByRef sValores() As String,
                                          ByRef dic As Dictionary(Of String, String), ByVal boPDF As Boolean) As Boolean
