@@ -37,6 +37,7 @@ Module modCFD
         sNomArchivo = pfwIni_Leer(sArchivoIni, "ACE", "NomArchivo", "")
         boMostrarProceso = pfwIni_Leer(sArchivoIni, "ACE", "MostrarProceso", "No") = "Si"
         dTPorc = 0
+        pfrACE_VerifEXE(cNetVer, cWin64)
 
         Dim sOperacion As String = pfwIni_Leer(sArchivoIni, "ACE", "Operacion", "")
         pfwIni_Guardar(sArchivoIni, "ACE", "ProcesoAct", sOperacion)
@@ -45,6 +46,14 @@ Module modCFD
 
         Try
             Select Case sOperacion
+                Case "Cancelar", "Consulta"
+                    boError = pfwsAdvans40(sOperacion, gsPathApp & sNomArchivo & ".xml", 0, 100, 100, "", sError)
+                Case "CancelarCFDI33", "CancelarConsultarEstado", "CancelarConsultarAutorizacionesPendientes"
+                    boError = pfwsAdvansCancelaCFDIv40(sOperacion, gsPathApp & sNomArchivo & ".xml", 0, 100, 100, "", sError)
+                Case "AutorizarCancelacion", "CancelarConsultarDocumentosRelacionados"
+                    boError = pfwsAdvans33CancelaCFDI(sOperacion, gsPathApp & sNomArchivo & ".xml", 0, 100, 100, "", sError)
+                Case "CFDI_Estado"
+                    boError = pfwsSAT_ConsultaCFDI(sOperacion, 0, 100, 100, sError)
                 Case Else
                     sError = "No se reconoce la operación: """ & sOperacion & """"
                     boError = True

@@ -202,6 +202,34 @@ Module modChilkat
         End If
     End Sub
     '
+    ''' <summary>The certificate as PEM (sArchivoCer_PEM), as modAdvans asks for it. True on failure.</summary>
+    Public Function pfCFD_ArchivoCer(ByRef sError As String, ByVal sArchivoCer As String, ByVal sArchivoCer_PEM As String, ByVal boPEM As Boolean) As Boolean
+        Try
+            pfCFD_ArchivoCer_Chilkat(sArchivoCer, sArchivoCer_PEM)
+        Catch ex As Exception
+            sError = "No ha sido posible verificar el archivo del CSD: " & ex.Message
+            Return True
+        End Try
+    End Function
+    '
+    ''' <summary>
+    ''' The Certificado section's key (Ruta, Llave, Password) as PEM beside the program, checked
+    ''' against the section's certificate; on a wrong password or a key of another CSD no PEM stays.
+    ''' True on failure.
+    ''' </summary>
+    Public Function pfCFD_ArchivoKey(ByRef sError As String) As Boolean
+        Dim sRuta As String = pfwIni_Leer(sArchivoIni, "Certificado", "Ruta", "")
+        Dim sNomKey As String = pfwIni_Leer(sArchivoIni, "Certificado", "Llave", "")
+        Dim sPassW As String = pfwIni_Leer(sArchivoIni, "Certificado", "Password", "")
+        Dim sArchivoKey_PEM As String = gsPathApp & sNomKey & ".pem"
+        If pfCFD_ArchivoKey_Chilkat(sRuta & sNomKey, Mid(sPassW, 2, sPassW.Length - 2), sArchivoKey_PEM, sError) Then Return True
+        sError = ""
+        If pfCFD_Verif_CSD_Chilkat(sRuta & pfwIni_Leer(sArchivoIni, "Certificado", "Certificado", ""), sArchivoKey_PEM, sError) OrElse sError <> "" Then
+            If File.Exists(sArchivoKey_PEM) Then File.Delete(sArchivoKey_PEM)
+            Return True
+        End If
+    End Function
+    '
     Public Sub pfCFD_SelloSHA1_Chilkat(ByVal sArchivoKey_PEM As String, ByRef sSello As String)
         '
         Dim sNomArchivoKey As String = pfwIni_Leer(sArchivoIni, "Certificado", "Llave", "")

@@ -253,6 +253,10 @@ Module telviRex_Comun
     Public Function CS_CuentaCar(ByVal sTxt As String, ByVal ch As Char) As Integer
         CS_CuentaCar = sTxt.Count(Function(c As Char) c = ch)
     End Function
+    ''' <summary>The text on one line: line breaks (CR, LF) removed, so it fits in one ini value.</summary>
+    Public Function CS_QuitarSaltos(ByVal sTexto As String) As String
+        Return sTexto.Replace(vbCr, "").Replace(vbLf, "")
+    End Function
     ''' <summary>
     ''' E.g. "A1-2.3" gives "123"; only ASCII digits are kept.
     ''' </summary>

@@ -51,6 +51,7 @@ Namespace ws40AdvansCancelarCFDI
         
         Public Sub New()
             MyBase.New
+            Me.Url = My.MySettings.Default.ZalriLio_ws40AdvansCancelarCFDI_advans_cfdi_cancelacion
             ' Me.Url goes through the shadowing getter below, so this reads the base address as it
             ' stands during construction.
             If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then
