@@ -524,7 +524,7 @@ ERR_Proceso:
                     objCancelar.PrivateKeyPem = sKey
                     objCancelar.PublicKeyPem = sCer
                     objCancelar.Uuid = sUUID
-                    objCancelar.Respuesta = pfwIni_Leer(sArchivoIni, "Cancelacion", "UUID") 'Aceptacion'Rechazo
+                    objCancelar.Respuesta = pfwIni_Leer(sArchivoIni, "Cancelacion", "Respuesta") 'Aceptacion'Rechazo
 
                     sError = "Timbrado Advans33, operación: " & sOperacion & ". Enviando datos " & sOperacion
                     pfwIni_Guardar(sArchivoIni, "Cancelacion", "Proceso", "Enviando datos " & sOperacion)
@@ -804,7 +804,7 @@ ERR_Proceso:
         Return True
     End Function
 
-    Private Function subAdvansCargaInicial(ByRef sArchivoCer As String, ByRef API_KEY As String, ByVal sRFC As String, ByVal ClieCer As X509Certificate, ByVal sOperacion As String, ByVal sGrupo As String, ByVal sManejador As String, ByRef iCont As Short, ByVal iMax As Short, ByVal dPMax As Double, ByRef sError As String)
+    Private Function subAdvansCargaInicial(ByRef sArchivoCer As String, ByRef API_KEY As String, ByRef sRFC As String, ByRef ClieCer As X509Certificate, ByVal sOperacion As String, ByVal sGrupo As String, ByVal sManejador As String, ByRef iCont As Short, ByVal iMax As Short, ByVal dPMax As Double, ByRef sError As String)
         Try
             iCont += 5
             pfwIni_Guardar(sArchivoIni, "ACE", "Avance", sManejador, True)
