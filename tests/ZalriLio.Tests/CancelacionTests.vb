@@ -68,6 +68,7 @@ Public Class CancelacionTests
         Assert.Equal("200", Leer(sIni, "Cancelacion", "Codigo"))
         Assert.Equal("Cancelado con aceptación", Leer(sIni, "Cancelacion", "Detalle"))
         Assert.Equal("Cancelado", Leer(Trabajo("CancelarConsultarEstado", oEmisor, sCancela), "Cancelacion", "Msj"))
+        Assert.Equal("101", Leer(Trabajo("CancelarCFDI33", oEmisor, sCancela), "Cancelacion", "Codigo")) ' a second request
     End Sub
 
     <Fact>
