@@ -1,41 +1,18 @@
-Imports System.Xml.Linq
-
 ''' <summary>
-''' Starts the MibeVan stand-in (stubs/MibeVan) on 127.0.0.1 and points the program's plain HTTP
-''' addresses at it; the secure addresses go to a port where nothing listens.
+''' Starts the MibeVan stand-in (stubs/MibeVan) on 127.0.0.1:18470, where the program's app.config
+''' points its addresses: plain HTTP reaches it, HTTPS finds no TLS there and fails.
 ''' </summary>
 Public Class ServicioMibeVan
     Implements IDisposable
     Public Const Puerto As Integer = 18470
-    Public Const PuertoCerrado As Integer = 18479
     Private ReadOnly oServidor As Process
 
     Public Sub New()
-        Configurar("MibeVan.UrlHttp", $"http://127.0.0.1:{Puerto}/", "MibeVan.UrlNEHttp", $"http://127.0.0.1:{Puerto}/api/",
-                   "MibeVan.Url", $"http://127.0.0.1:{PuertoCerrado}/", "MibeVan.UrlNE", $"http://127.0.0.1:{PuertoCerrado}/api/")
         Dim oInfo As New ProcessStartInfo("mono", """" & Path.Combine(Carpeta, "MibeVanStub.exe") & """ " & Puerto)
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
         oServidor = Process.Start(oInfo)
         oServidor.StandardOutput.ReadLine()
-    End Sub
-
-    ''' <summary>Sets appSettings keys in ZalriLio.exe.config beside the tests, keeping what else it holds.</summary>
-    Private Shared Sub Configurar(ParamArray sClaves() As String)
-        Dim sArch As String = Path.Combine(Carpeta, "ZalriLio.exe.config")
-        Dim oDoc As XDocument = If(File.Exists(sArch), XDocument.Load(sArch), New XDocument(New XElement("configuration")))
-        Dim oApp As XElement = oDoc.Root.Element("appSettings")
-        If oApp Is Nothing Then
-            oApp = New XElement("appSettings")
-            oDoc.Root.Add(oApp)
-        End If
-        For i As Integer = 0 To sClaves.Length - 1 Step 2
-            Dim sClave As String = sClaves(i)
-            oApp.Elements("add").Where(Function(e) e.Attribute("key")?.Value = sClave).Remove()
-            oApp.Add(New XElement("add", New XAttribute("key", sClave), New XAttribute("value", sClaves(i + 1))))
-        Next
-        oDoc.Save(sArch & ".tmp")
-        If File.Exists(sArch) Then File.Replace(sArch & ".tmp", sArch, Nothing) Else File.Move(sArch & ".tmp", sArch)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
