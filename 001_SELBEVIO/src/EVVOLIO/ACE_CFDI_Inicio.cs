@@ -74,7 +74,7 @@ namespace EVVOLIO
             System.Windows.Forms.Application.EnableVisualStyles();
             System.Windows.Forms.Application.SetCompatibleTextRenderingDefault(false);
 
-            ACE_CFDI.Certificado certificado = new ACE_CFDI.Certificado();
+            SELBEVIO.Certificado certificado = new SELBEVIO.Certificado();
             Nomina nomina = new Nomina();
             TimbreFiscalDigital timbreFiscalDigital = new TimbreFiscalDigital();
 
@@ -98,7 +98,7 @@ namespace EVVOLIO
                 short tipo;
                 string rfc;
                 // Exceptions from this check are shown in the error box below.
-                ACE_Util.SelloDigital.CSD_Verificar(Path.Combine(certificado.Ubic, certificado.Cer), Path.Combine(certificado.Ubic, certificado.Key), certificado.Contraseña, out rfc, out tipo);
+                GarleTia.SelloDigital.CSD_Verificar(Path.Combine(certificado.Ubic, certificado.Cer), Path.Combine(certificado.Ubic, certificado.Key), certificado.Contraseña, out rfc, out tipo);
 
 
             }
@@ -112,9 +112,9 @@ namespace EVVOLIO
         /// Builds the payroll sample and passes it, together with its Nomina, to CreaXML, targeting
         /// a timestamped file under the test folder.
         /// </summary>
-        public static void timbrar(ACE_CFDI.CFDI_Configuracion configCFDI)
+        public static void timbrar(SELBEVIO.CFDI_Configuracion configCFDI)
         {
-            ACE_CFDI.Certificado certificado = new ACE_CFDI.Certificado();
+            SELBEVIO.Certificado certificado = new SELBEVIO.Certificado();
             Nomina nomina = new Nomina();
             // Replaced by the out argument of CreaXML.
             TimbreFiscalDigital timbreFiscalDigital = new TimbreFiscalDigital();
@@ -143,12 +143,12 @@ namespace EVVOLIO
         /// <summary>
         /// Carga de datos de prueba 1
         /// </summary>
-        private static Comprobante CargarDatosPrueba1(out ACE_CFDI.Certificado certificado)
+        private static Comprobante CargarDatosPrueba1(out SELBEVIO.Certificado certificado)
         {
             // Income invoice sample with one concept. The amounts are literals and have to be kept
             // consistent by hand: 2 × 122 = 244 is the SubTotal, 244 × 0.16 = 39.04 is the tax,
             // and 244 + 39.04 − 0 = 283.04 is the Total.
-            certificado = new ACE_CFDI.Certificado();
+            certificado = new SELBEVIO.Certificado();
             certificado.Ubic = @"C:\Facturas\Advans\csd";
             certificado.Cer = @"30001000000300023708.cer";
             certificado.Key = @"30001000000300023708.key";
@@ -157,7 +157,7 @@ namespace EVVOLIO
             string inicio, terminacion, serie, numero;
             // Validity dates, serial and certificate number are read from the .cer file. numero
             // also becomes NoCertificado, so the two always come from the same file.
-            ACE_Util.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
+            GarleTia.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
             certificado.Inicio = inicio;
             certificado.Terminacion = terminacion;
             certificado.Serie = serie;
@@ -169,7 +169,7 @@ namespace EVVOLIO
             c.Serie = "FA";
             c.Folio = "79";
             // A fixed timestamp gives the same Fecha on every run.
-            c.Fecha = ACE_Util.fecha.fechaT(new DateTime(2019, 05, 13).Add(new TimeSpan(14, 35, 12)));
+            c.Fecha = GarleTia.fecha.fechaT(new DateTime(2019, 05, 13).Add(new TimeSpan(14, 35, 12)));
             c.FormaPago = "02";
             c.NoCertificado = numero;
             c.CondicionesDePago = null;
@@ -255,19 +255,19 @@ namespace EVVOLIO
         /// <summary>
         /// Carga de datos de prueba 2
         /// </summary>
-        private static Comprobante CargarDatosPrueba2(out ACE_CFDI.Certificado certificado, out Nomina nomina)
+        private static Comprobante CargarDatosPrueba2(out SELBEVIO.Certificado certificado, out Nomina nomina)
         {
             // Payroll (type N) sample where the totals tie together. Importe, TotalPercepciones
             // and TotalSueldos are all 3179.94. Descuento, TotalDeducciones and
             // TotalImpuestosRetenidos are all 208.07. Total = 3179.94 − 208.07 = 2971.87.
-            certificado = new ACE_CFDI.Certificado();
+            certificado = new SELBEVIO.Certificado();
             certificado.Ubic = @"C:\Facturas\Advans\csd";
             certificado.Cer = @"30001000000300023708.cer";
             certificado.Key = @"30001000000300023708.key";
             certificado.Contraseña = "12345678a";
 
             string inicio, terminacion, serie, numero;
-            ACE_Util.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
+            GarleTia.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
             certificado.Inicio = inicio;
             certificado.Terminacion = terminacion;
             certificado.Serie = serie;
@@ -278,7 +278,7 @@ namespace EVVOLIO
             c.Version = "3.3";
             c.Serie = "NOM";
             c.Folio = "93";
-            c.Fecha = ACE_Util.fecha.fechaT(new DateTime(2019, 05, 15).Add(new TimeSpan(14, 35, 12)));
+            c.Fecha = GarleTia.fecha.fechaT(new DateTime(2019, 05, 15).Add(new TimeSpan(14, 35, 12)));
             c.FormaPago = "99";
             c.NoCertificado = numero;
             c.CondicionesDePago = null;
@@ -397,16 +397,16 @@ namespace EVVOLIO
         /// JubilacionPensionRetiro, SeparacionIndemnizacion, OtrosPagos and Incapacidades, so those
         /// optional nodes are populated. Main and timbrar both use this builder.
         /// </summary>
-        private static Comprobante CargarDatosPrueba3(out ACE_CFDI.Certificado certificado, out Nomina nomina)
+        private static Comprobante CargarDatosPrueba3(out SELBEVIO.Certificado certificado, out Nomina nomina)
         {
-            certificado = new ACE_CFDI.Certificado();
+            certificado = new SELBEVIO.Certificado();
             certificado.Ubic = @"C:\Facturas\Advans\csd";
             certificado.Cer = @"30001000000300023708.cer";
             certificado.Key = @"30001000000300023708.key";
             certificado.Contraseña = "12345678a";
 
             string inicio, terminacion, serie, numero;
-            ACE_Util.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
+            GarleTia.SelloDigital.leerCER(System.IO.Path.Combine(certificado.Ubic, certificado.Cer), out inicio, out terminacion, out serie, out numero);
             certificado.Inicio = inicio;
             certificado.Terminacion = terminacion;
             certificado.Serie = serie;
@@ -417,7 +417,7 @@ namespace EVVOLIO
             c.Version = "3.3";
             c.Serie = "NOM";
             c.Folio = "93";
-            c.Fecha = ACE_Util.fecha.fechaT(new DateTime(2019, 05, 15).Add(new TimeSpan(14, 35, 12)));
+            c.Fecha = GarleTia.fecha.fechaT(new DateTime(2019, 05, 15).Add(new TimeSpan(14, 35, 12)));
             c.FormaPago = "99";
             c.NoCertificado = numero;
             c.CondicionesDePago = null;

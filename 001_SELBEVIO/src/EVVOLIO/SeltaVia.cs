@@ -13,8 +13,8 @@ using System.Xml.Schema;
 using System.Xml.Serialization;
 using System.Xml.Xsl;
 
-using ACE_CFDI;
-using ACE_Util;
+using SELBEVIO;
+using GarleTia;
 
 using TalriNex.Retenciones;
 using TalriNex.Retenciones.Timbrado;
@@ -405,7 +405,7 @@ namespace EVVOLIO
                 // The transport protocols are checked after the XML is complete and before any
                 // request to the stamping service. A failure here is reported through the same
                 // seal error path.
-                ACE_Util.timbrado.verificarProtocoloSeguridadSSL3(true, true, null, out string _);
+                GarleTia.timbrado.verificarProtocoloSeguridadSSL3(true, true, null, out string _);
             }
             catch (Exception excep)
             {
@@ -1488,7 +1488,7 @@ namespace EVVOLIO
             catch (Exception excep)
             {
                 advertencias = "Error al cargar los datos del ensamblado. " + excep.Message;
-                ACE_Util.ArchivosINI.pfwIni_Guardar(ini, "ACE", "Avance33err", advertencias, false);
+                GarleTia.ArchivosINI.pfwIni_Guardar(ini, "ACE", "Avance33err", advertencias, false);
                 // With no resource list, this single name is also what the netCore test and the
                 // index lookups below see.
                 nombreensambladolista = new string[] { "ACE.CFDI.xslt.cadenaoriginal_3_3.xslt" };
@@ -1914,7 +1914,7 @@ namespace EVVOLIO
             if (fProceso != null)
                 fProceso.ActualizarProgreso(avance, valor);
             if (ini != null && ini != "")
-                ACE_Util.ArchivosINI.pfwIni_Guardar(ini, "ACE", "Avance33", valor, false);
+                GarleTia.ArchivosINI.pfwIni_Guardar(ini, "ACE", "Avance33", valor, false);
         }
 
         #endregion
@@ -2258,7 +2258,7 @@ namespace EVVOLIO
                 proceso(fProceso, ini, 68, "Verificando Protocolos de Seguridad");
                 // An empty or null ini skips writing progress to the ini file and only affects
                 // that file.
-                ACE_Util.timbrado.verificarProtocoloSeguridadSSL3(true, true, ini, out string _);
+                GarleTia.timbrado.verificarProtocoloSeguridadSSL3(true, true, ini, out string _);
             }
             catch (Exception excep)
             {
@@ -2343,7 +2343,7 @@ namespace EVVOLIO
                 // Cert. The cadena original was built from the first serialization, which has
                 // neither.
                 xmlString = SerializarXML_Retenciones(retenciones, complementos, schemaCFDI, false, 68, "Creando Sello Digital - Cargando Certificado");
-                ACE_Util.timbrado.verificarProtocoloSeguridadSSL3(true, true, "", out string _);
+                GarleTia.timbrado.verificarProtocoloSeguridadSSL3(true, true, "", out string _);
             }
             catch (Exception excep)
             {
