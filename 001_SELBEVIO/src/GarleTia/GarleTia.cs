@@ -1,8 +1,8 @@
 using System;
 using System.IO;
-using System.Linq;
 using System.Net;
 using System.Runtime.InteropServices;
+using System.Security.Cryptography;
 using System.Text;
 using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Crypto.Parameters;
@@ -48,7 +48,7 @@ namespace GarleTia
             var publica = (RsaKeyParameters)cer.GetPublicKey();
             var privada = llave as RsaKeyParameters;
             if (privada == null || !publica.Modulus.Equals(privada.Modulus))
-                throw new CryptographicKeyException("La llave privada no corresponde al certificado " + Numero(cer));
+                throw new CryptographicException("La llave privada no corresponde al certificado " + Numero(cer));
             // x500UniqueIdentifier (2.5.4.45) guarda "RFC / CURP" del titular.
             var rfcs = cer.SubjectDN.GetValueList(new Org.BouncyCastle.Asn1.DerObjectIdentifier("2.5.4.45"));
             rfc = rfcs.Count > 0 ? rfcs[0].ToString().Split('/')[0].Trim() : "";
@@ -83,7 +83,7 @@ namespace GarleTia
             }
             catch (Exception ex) when (!(ex is IOException) && !(ex is UnauthorizedAccessException))
             {
-                throw new CryptographicKeyException("La contraseña de la llave privada no es correcta o la llave no es válida: " + ex.Message);
+                throw new CryptographicException("La contraseña de la llave privada no es correcta o la llave no es válida: " + ex.Message);
             }
         }
 
@@ -97,19 +97,12 @@ namespace GarleTia
         }
     }
 
-    /// <summary>
-    /// Error del CSD: contraseña incorrecta o llave que no corresponde al certificado.
-    /// </summary>
-    public class CryptographicKeyException : Exception
-    {
-        public CryptographicKeyException(string mensaje) : base(mensaje) { }
-    }
-
     public static class timbrado
     {
         /// <summary>
-        /// Deja fuera SSL3 (quitarSsl3) y activa TLS 1.2 (usarTls12) para las llamadas al PAC.
-        /// Si el marco no admite el protocolo lanza la excepción que el llamador reconoce.
+        /// Deja fuera SSL3 (quitarSsl3) y activa TLS 1.2 (usarTls12) para las llamadas al PAC;
+        /// advertencias dice los protocolos que quedan. Si el marco no admite el protocolo lanza
+        /// la excepción que el llamador reconoce. El ini no se usa.
         /// </summary>
         public static void verificarProtocoloSeguridadSSL3(bool quitarSsl3, bool usarTls12, string ini, out string advertencias)
         {
@@ -129,8 +122,6 @@ namespace GarleTia
             {
                 throw new NotSupportedException("El protocolo de seguridad solicitado no es compatible. " + ex.Message, ex);
             }
-            if (!string.IsNullOrEmpty(ini))
-                ArchivosINI.pfwIni_Guardar(ini, "ACE", "Protocolos", advertencias, false);
         }
     }
 
