@@ -12,7 +12,7 @@ Module CFDI_Complementos
   ''' returns False on success. Conversion failures throw instead of setting sError.
   ''' </summary>
   Function pfrCFDI_ComercioExterior20(ByRef complementoXML As List(Of System.Xml.XmlElement),
-                           schemaActual As String, ByRef schemaCFDI As String, ByRef complementosCFDI40 As DALTANEX.ACE_CFDIv40.Complementos, ByRef sError As String) As Object
+                           schemaActual As String, ByRef schemaCFDI As String, ByRef complementosCFDI40 As DALTANEX.SELBEVIOv40.Complementos, ByRef sError As String) As Object
 
     Dim sTmp As String
 
@@ -270,8 +270,8 @@ Module CFDI_Complementos
 
     pfwIni_Guardar(modCFD.sArchivoIni, "ACE", "Avance", "Datos del Complemento de Comercio Exterior 2.0 (Fi)", True)
     ' The flag is ORed in before the XML element is built.
-    complementosCFDI40 = complementosCFDI40 Or DALTANEX.ACE_CFDIv40.Complementos.ComercioExterior20
-    xmlComplemento = DALTANEX.ACE_CFDIv40.CFDI_CreaComplemento(DALTANEX.ACE_CFDIv40.CFDI_Complementos.ComercioExterior20, complementoCE20, schemaActual)
+    complementosCFDI40 = complementosCFDI40 Or DALTANEX.SELBEVIOv40.Complementos.ComercioExterior20
+    xmlComplemento = DALTANEX.SELBEVIOv40.CFDI_CreaComplemento(DALTANEX.SELBEVIOv40.CFDI_Complementos.ComercioExterior20, complementoCE20, schemaActual)
     complementoXML.Add(xmlComplemento)
     ' schemaActual is added to the list only when it is not already there.
     schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
@@ -289,13 +289,13 @@ Module CFDI_Complementos
   ''' </summary>
   Function pfrCFDI_Complementos_CartaPorte30(ByRef complementoXML As List(Of System.Xml.XmlElement),
                            schemaActual As String, ByRef schemaCFDI As String,
-                           ByRef complementosCFDI40 As DALTANEX.ACE_CFDIv40.Complementos, ByRef sError As String) As Object
+                           ByRef complementosCFDI40 As DALTANEX.SELBEVIOv40.Complementos, ByRef sError As String) As Object
 
     Dim pfRet As Boolean
 
     ' The flag is set before any data is loaded, so it stays set even when a later step returns
     ' True with an error.
-    complementosCFDI40 = complementosCFDI40 Or DALTANEX.ACE_CFDIv40.Complementos.CartaPorte30
+    complementosCFDI40 = complementosCFDI40 Or DALTANEX.SELBEVIOv40.Complementos.cartaDePorte30
 
     ' The same arrays and dictionary are passed to every loader below and reused across all parts.
     Dim complementoCartaPorte As New CartaPorte30.CartaPorte,
@@ -851,7 +851,7 @@ Module CFDI_Complementos
     End If
 
 
-    xmlComplemento = DALTANEX.ACE_CFDIv40.CFDI_CreaComplemento(DALTANEX.ACE_CFDIv40.CFDI_Complementos.CartaPorte30, complementoCartaPorte, schemaActual)
+    xmlComplemento = DALTANEX.SELBEVIOv40.CFDI_CreaComplemento(DALTANEX.SELBEVIOv40.CFDI_Complementos.CartaPorte30, complementoCartaPorte, schemaActual)
     complementoXML.Add(xmlComplemento)
     schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
 
@@ -867,12 +867,12 @@ Module CFDI_Complementos
   ''' </summary>
   Function pfrCFDI_Complementos_CartaPorte31(ByRef complementoXML As List(Of System.Xml.XmlElement),
                            schemaActual As String, ByRef schemaCFDI As String,
-                           ByRef complementosCFDI40 As DALTANEX.ACE_CFDIv40.Complementos, ByRef sError As String) As Object
+                           ByRef complementosCFDI40 As DALTANEX.SELBEVIOv40.Complementos, ByRef sError As String) As Object
 
     Dim pfRet As Boolean
 
     ' Set before loading, so the CartaPorte31 flag stays set even when a later step returns True.
-    complementosCFDI40 = complementosCFDI40 Or DALTANEX.ACE_CFDIv40.Complementos.CartaPorte31
+    complementosCFDI40 = complementosCFDI40 Or DALTANEX.SELBEVIOv40.Complementos.cartaDePorte31
 
     '   Sacamos los datos generales
     Dim complementoCartaPorte As New CartaPorte31.CartaPorte,
@@ -1420,7 +1420,7 @@ Module CFDI_Complementos
       complementoCartaPorte.FiguraTransporte = listaCartaPorteFigurasTransporte.ToArray()
     End If
 
-    xmlComplemento = DALTANEX.ACE_CFDIv40.CFDI_CreaComplemento(DALTANEX.ACE_CFDIv40.CFDI_Complementos.CartaPorte31, complementoCartaPorte, schemaActual)
+    xmlComplemento = DALTANEX.SELBEVIOv40.CFDI_CreaComplemento(DALTANEX.SELBEVIOv40.CFDI_Complementos.CartaPorte31, complementoCartaPorte, schemaActual)
     complementoXML.Add(xmlComplemento)
     schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
 

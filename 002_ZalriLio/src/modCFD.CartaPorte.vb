@@ -3,7 +3,7 @@ Imports System.Collections.Generic
 ''' <summary>
 ''' The Carta Porte loaders: each reads one node of the complement from the job ini into dic (every field of
 ''' the node, for the XML builders of CFDI_Complementos) and, with boPDF, the fields that hold a value into
-''' sTitulos/sValores (for the PDF). A node's fields stand in section Compl_CartaPorte[_Group] under the
+''' sTitulos/sValores (for the PDF). A node's fields stand in section Compl_CartaPorte_<Group> under the
 ''' field's name, followed by _iii for the node's 1-based index and _jjj for a child's (e.g. Compl_CartaPorte_Mercancias,
 ''' Pedimento_002_001). Carta Porte 2.0 and 3.x share these keys, so iVersion (2 or 3) changes none; a field
 ''' the ini leaves blank is not printed. They return True when the node holds no value.
@@ -36,7 +36,7 @@ Partial Module modCFD
     End Function
 
     Public Function pfCartaPorte_DatosGenerales(ByVal sIni As String, ByRef sTitulos() As String, ByRef sValores() As String, ByRef dic As Dictionary(Of String, String), ByVal boPDF As Boolean, Optional ByVal iVersion As Integer = 3) As Boolean
-        Return pfCartaPorte_Cargar(sIni, "", "", "Version TranspInternac EntradaSalidaMerc PaisOrigenDestino ViaEntradaSalida TotalDistRec IdCCP RegimenAduanero RegistroISTMO UbicacionPoloOrigen UbicacionPoloDestino", sTitulos, sValores, dic, boPDF)
+        Return pfCartaPorte_Cargar(sIni, "_DatosGenerales", "", "Version TranspInternac EntradaSalidaMerc PaisOrigenDestino ViaEntradaSalida TotalDistRec IdCCP RegimenAduanero RegistroISTMO UbicacionPoloOrigen UbicacionPoloDestino", sTitulos, sValores, dic, boPDF)
     End Function
     Public Function pfCartaPorte_Ubicaciones(ByVal sIni As String, ByVal i As Integer, ByRef sTitulos() As String, ByRef sValores() As String, ByRef dic As Dictionary(Of String, String), ByVal boPDF As Boolean, Optional ByVal iVersion As Integer = 3) As Boolean
         Return pfCartaPorte_Cargar(sIni, "_Ubicaciones", "_" & Format(i, "000"), "TipoUbicacion IDUbicacion RFCRemitenteDestinatario NombreRemitenteDestinatario NumRegIdTrib ResidenciaFiscal NumEstacion NombreEstacion NavegacionTrafico FechaHoraSalidaLlegada TipoEstacion DistanciaRecorrida", sTitulos, sValores, dic, boPDF)

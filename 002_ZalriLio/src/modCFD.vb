@@ -53,6 +53,9 @@ Module modCFD
                 Case "MIBEVAN_Solicita", "MIBEVAN_VerificaSolicitud"
                     Dim enProceso As Boolean
                     boError = pfACE_WSs(sOperacion, sError, enProceso)
+                Case "Factura"
+                    boError = pfCFD_Factura(sError)
+                    If Not boError And pfwIni_Leer(sArchivoIni, "ACE", "PDF", "") = "Crea" Then boError = pfPDF_CreaFactura(sError)
                 Case "PDF"
                     boError = pfPDF_CreaFactura(sError)
                 Case "ConstanciaRetencion"
@@ -77,7 +80,8 @@ Module modCFD
         End Try
 
         If boError Then
-            pfwIni_Guardar(sArchivoIni, "ACE", "ERR", sError)
+            ' An ini value holds one line.
+            pfwIni_Guardar(sArchivoIni, "ACE", "ERR", sError.Replace(vbCrLf, " ").Replace(vbLf, " "))
             pfwIni_Guardar(sArchivoIni, "ACE", "Proceso", "E")
         End If
         pfaProcesoCerrar()
