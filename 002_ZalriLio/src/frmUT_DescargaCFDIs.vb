@@ -7,7 +7,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 Public Class frmUT_DescargaCFDIs
-    Private wbSAT As WebBrowser
+    Private WithEvents wbSAT As WebBrowser
     Private sUrl As String
     Private fInicio As DateTime
     Private fFin As DateTime
@@ -391,6 +391,84 @@ Public Class frmUT_DescargaCFDIs
         txFinal.BackColor = If(iCB_Periodo <= 12, Color.AliceBlue, Color.White)
     End Sub
 
+    ''' <summary>
+    ''' Loads the job's data (Datos: RFC, Ejercicio, Periodo, FechaInicio/FechaFinal for a period over
+    ''' 12, TipoDescarga R/E/NM, ArchivoDBCFDI) and the saved choices (Opciones: gCIEC, dCFDIver,
+    ''' DescXML_TE, Ubic_DescargaCFDI). Returns True, with the reason in the status line, when the
+    ''' download cannot start.
+    ''' </summary>
+    Private Function subCargarDatos() As Boolean
+        Try
+            boEnProceso = True
+            cmdCancelar.Visible = False
+            txRFC.Text = pfwIni_Leer(sArchivoIni, "Datos", "RFC", "").Trim.ToUpper
+            chkGuardarContra.Checked = pfwIni_Leer(sArchivoIni, "Opciones", "gCIEC", "NGua") = "Gua"
+            chkVerProceso.Checked = pfwIni_Leer(sArchivoIni, "Opciones", "dCFDIver", "npro") = "vpro"
+            Dim sUbic As String = ""
+            pfaUbic("Ubic_DescargaCFDI", sUbic, False)
+            txUbicDescarga.Text = sUbic
+            sTipoDescarga = pfwIni_Leer(sArchivoIni, "Datos", "TipoDescarga", "R").ToUpper
+            sArchivo_DBCFDI = pfwIni_Leer(sArchivoIni, "Datos", "ArchivoDBCFDI", sArchivoIni)
+            fVerif = Now
+
+            AP_Ejercicio = CInt(Val(pfwIni_Leer(sArchivoIni, "Datos", "Ejercicio", CStr(AP_EjercicioMax))))
+            AP_Ejercicio_PerInicio = DateSerial(AP_Ejercicio, 1, 1)
+            AP_Ejercicio_PerFin = DateSerial(AP_Ejercicio, 12, 31)
+            iCB_Periodo = CInt(Val(pfwIni_Leer(sArchivoIni, "Datos", "Periodo", CStr(Month(Now)))))
+
+            If pfrEMS_Ejercicios(cbEjercicio) Then Return True
+            cbEjercicio.SelectedValue = AP_Ejercicio
+            If pfaCB_Periodo(cbPeriodo, AP_Ejercicio, 3) Then Return True
+            cbPeriodo.SelectedValue = iCB_Periodo
+            cbTipoDescarga.DataSource = New List(Of ComboList) From {New ComboList(0, "CFDIs Recibidos"), New ComboList(1, "CFDIs Emitidos")}
+            cbTipoDescarga.DisplayMember = "Name"
+            cbTipoDescarga.ValueMember = "ID"
+            ' Payroll ("NM") keeps the CFDIs the taxpayer issued, so it downloads the issued ones.
+            cbTipoDescarga.SelectedIndex = If(sTipoDescarga = "R", 0, 1)
+            cbTipoDescarga.Enabled = sTipoDescarga <> "NM"
+            If pfc_CB_Numeros(cbTiempoEspera, 1, 10) Then Return True
+            cbTiempoEspera.SelectedValue = CInt(Val(pfwIni_Leer(sArchivoIni, "Opciones", "DescXML_TE", "3")))
+
+            If cbEjercicio.SelectedValue Is Nothing OrElse CInt(cbEjercicio.SelectedValue) <> AP_Ejercicio Then
+                subMensaje("El ejercicio " & AP_Ejercicio & " no está en la lista de ejercicios")
+                Return True
+            End If
+            If cbPeriodo.SelectedValue Is Nothing OrElse CInt(cbPeriodo.SelectedValue) <> iCB_Periodo Then
+                subMensaje("El período " & iCB_Periodo & " no está en la lista de períodos")
+                Return True
+            End If
+            If iCB_Periodo > 12 Then
+                fInicio = CVFechaAMD(pfwIni_Leer(sArchivoIni, "Datos", "FechaInicio", ""))
+                fFin = CVFechaAMD(pfwIni_Leer(sArchivoIni, "Datos", "FechaFinal", ""))
+                txInicio.Text = pffFecha(fInicio, "FSL", True)
+                txFinal.Text = pffFecha(fFin, "FSL", True)
+            End If
+            subCambiarPeriodo()
+
+            If fInicio > fFin Then
+                subMensaje("La fecha inicial (" & txInicio.Text & ") es posterior a la final (" & txFinal.Text & ")")
+                Return True
+            End If
+            Return False
+        Catch ex As Exception
+            subMensaje(ex.Message)
+            Return True
+        Finally
+            boEnProceso = False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Ends a run after Cancel (or closing the form): stops the timer and closes the session, once
+    ''' per run. boCancelar stays set so the outer loops stop too; the next download clears it.
+    ''' </summary>
+    Private Sub subCancelar()
+        If cmdDescargar.Enabled Then Exit Sub
+        Timer1.Enabled = False
+        subMensaje("Proceso cancelado por el usuario")
+        subCerrarSesion()
+    End Sub
+
     Private Sub subAutenticar()
         Try
             Dim uri As New Uri(sURL_portal)
@@ -420,7 +498,7 @@ Public Class frmUT_DescargaCFDIs
         End Try
     End Sub
 
-    Private Sub wbSAT_DocumentCompleted(ByVal sender As Object, ByVal e As WebBrowserDocumentCompletedEventArgs)
+    Private Sub wbSAT_DocumentCompleted(ByVal sender As Object, ByVal e As WebBrowserDocumentCompletedEventArgs) Handles wbSAT.DocumentCompleted
         Dim iAnyo As Integer = CInt(cbEjercicio.SelectedValue)
         Dim tsTabla As TimeSpan
         tsTabla = Now.Subtract(dtInicio)

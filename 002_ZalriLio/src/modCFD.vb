@@ -45,6 +45,10 @@ Module modCFD
 
         Try
             Select Case sOperacion
+                Case "CFDI-Descarga"
+                    Using frmDescarga As New frmUT_DescargaCFDIs
+                        frmDescarga.ShowDialog()
+                    End Using
                 Case Else
                     sError = "No se reconoce la operación: """ & sOperacion & """"
                     boError = True
