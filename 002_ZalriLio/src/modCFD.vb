@@ -70,6 +70,10 @@ Module modCFD
                     boError = pfwsAdvans33CancelaCFDI(sOperacion, gsPathApp & sNomArchivo & ".xml", 0, 100, 100, "", sError)
                 Case "CFDI_Estado"
                     boError = pfwsSAT_ConsultaCFDI(sOperacion, 0, 100, 100, sError)
+                Case "CFDI-Descarga"
+                    Using frmDescarga As New frmUT_DescargaCFDIs
+                        frmDescarga.ShowDialog()
+                    End Using
                 Case Else
                     sError = "No se reconoce la operación: """ & sOperacion & """"
                     boError = True
