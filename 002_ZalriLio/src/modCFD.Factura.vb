@@ -38,10 +38,12 @@ Partial Module modCFD
         End Select
         If complementoXML.Count > 0 Then oComprobante.Complemento = New ComprobanteComplemento With {.Any = complementoXML.ToArray()}
 
+        ' The engine's working files (Temp33c, xslt) go beside the job's ini: its temporary names
+        ' only tell jobs apart by the second.
         sError = "Error al sellar y timbrar el CFDI"
         pfwIni_Guardar(sArchivoIni, "CFDI", "Proceso", "Sellando y timbrando CFDI")
         boCorrecto = SELBEVIOv40.CFDI_CreaXML(oComprobante, oCertificado, sXML, sApiKey, True, complementoXML, complementos,
-                                              gsPathApp, schemaCFDI, False, sArchivoIni, complementoXML.Count, "", False, True,
+                                              Path.GetDirectoryName(sArchivoIni), schemaCFDI, False, sArchivoIni, complementoXML.Count, "", False, True,
                                               New SELBEVIO.CFDI_Configuracion(), Nothing, oTimbre, sTimbre, sAdvertencias)
         If Not boCorrecto OrElse oTimbre Is Nothing Then
             sError = sError & vbNewLine & sAdvertencias

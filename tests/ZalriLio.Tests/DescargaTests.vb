@@ -6,6 +6,7 @@ Imports ZalriLio
 ''' The SAT download screen, in-process under Xvfb. No test clicks Descargar with complete data:
 ''' that navigates to SAT's portal.
 ''' </summary>
+<Collection("Globales de modCFD")>
 Public Class DescargaTests
     Private Function Abrir(ByVal sIni As String) As frmUT_DescargaCFDIs
         modCFD.sArchivoIni = sIni
