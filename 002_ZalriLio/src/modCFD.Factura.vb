@@ -11,6 +11,8 @@ Partial Module modCFD
     Private Const sINI_CONCEPTO As String = "CONCEPTO"
 
     Public Function pfCFD_Factura(ByRef sError As String) As Boolean
+        Dim sTipo As String = pfwIni_Leer(sArchivoIni, "Comprobante", "TipoDeComprobante", "")
+        If sTipo = "R" Or sTipo = "RE" Then Return pfCFD_Retencion(sError)
         sError = "Error al crear el CFDI"
         pfwIni_Guardar(sArchivoIni, "CFDI", "Proceso", "Creando CFDI")
         Dim sXML As String = gsPathApp & sNomArchivo & ".xml"
