@@ -48,7 +48,7 @@ Partial Module modCFD
 
         sError = "Error al sellar y timbrar el CFDI de Retenciones"
         pfwIni_Guardar(sArchivoIni, "CFDI", "Proceso", "Sellando y timbrando CFDI de Retenciones")
-        If Not SELBEVIOv40.CFDI_CreaXML_Retenciones(oRetencion, oCertificado, sXML, sApiKey, True, complementoXML, complementos, gsPathApp,
+        If Not SELBEVIOv40.CFDI_CreaXML_Retenciones(oRetencion, oCertificado, sXML, sApiKey, True, complementoXML, complementos, Path.GetDirectoryName(sArchivoIni),
                                                     schemaCFDI, False, sArchivoIni, Nothing, oTimbre, sTimbre, sAdvertencias) OrElse oTimbre Is Nothing Then
             sError = sError & vbNewLine & sAdvertencias
             Return True

@@ -122,7 +122,7 @@ namespace CartaPorte31
         [XmlAttribute] public string DenominacionGenericaProd { get; set; }
         [XmlAttribute] public string DenominacionDistintivaProd { get; set; }
         [XmlAttribute] public string Fabricante { get; set; }
-        [XmlAttribute(DataType = "date")] public DateTime FechaCaducidad { get; set; }
+        [XmlAttribute] public string FechaCaducidad { get; set; }
         [XmlIgnore] public bool FechaCaducidadSpecified { get; set; }
         [XmlAttribute] public string LoteMedicamento { get; set; }
         [XmlAttribute] public string FormaFarmaceutica { get; set; }
