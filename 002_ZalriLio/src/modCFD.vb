@@ -145,8 +145,7 @@ Module modCFD
     ''' <summary>As (sTexto, dPorc), adding the line to sArchivoLog when bLog is set.</summary>
     Public Sub pfaProceso(ByVal sTexto As String, ByVal dPorc As Double, ByVal boTitulo As Boolean, ByVal bLog As Boolean, ByVal sArchivoLog As String)
         If bLog AndAlso sArchivoLog <> "" Then File.AppendAllLines(sArchivoLog, {Format(Now, "yyyy-MM-dd HH:mm:ss") & " " & sTexto})
-        If boTitulo Then pfaProceso(sTexto, True)
-        pfaProceso(sTexto, dPorc)
+        pfaProceso(sTexto, dPorc, boTitulo)
     End Sub
 
     ''' <summary>sDetalle goes to the window's title and sProceso to the status line.</summary>
