@@ -24,9 +24,7 @@ Partial Module modCFD
 
         sError = "Error al cargar los datos del CFDI"
         Dim oComprobante As Comprobante = pfCFD_Comprobante()
-        Dim sInicio As String = "", sTerminacion As String = "", sSerie As String = "", sNumero As String = ""
-        GarleTia.SelloDigital.leerCER(Path.Combine(oCertificado.Ubic, oCertificado.Cer), sInicio, sTerminacion, sSerie, sNumero)
-        oComprobante.NoCertificado = sNumero
+        oComprobante.NoCertificado = pfCFD_NoCertificado(oCertificado)
         Dim complementoXML As New List(Of XmlElement)
         ' 0, not Complementos.ninguno: that one shares its value with pagos20.
         Dim complementos As SELBEVIOv40.Complementos = 0
@@ -51,7 +49,7 @@ Partial Module modCFD
             sError = sError & vbNewLine & sAdvertencias
             Return True
         End If
-        pfCFD_GuardarTimbre(oTimbre, oComprobante, sXML)
+        pfCFD_GuardarTimbre(oTimbre, oComprobante.Sello, oComprobante.NoCertificado, sXML)
         Return False
     End Function
 
@@ -65,13 +63,19 @@ Partial Module modCFD
             .Contraseña = If(sPassW.Length >= 2, Mid(sPassW, 2, sPassW.Length - 2), "")}
     End Function
 
+    ''' <summary>The CSD's certificate number: the 20 digits its serial holds.</summary>
+    Private Function pfCFD_NoCertificado(ByVal oCertificado As SELBEVIO.Certificado) As String
+        Dim sInicio As String = "", sTerminacion As String = "", sSerie As String = "", sNumero As String = ""
+        GarleTia.SelloDigital.leerCER(Path.Combine(oCertificado.Ubic, oCertificado.Cer), sInicio, sTerminacion, sSerie, sNumero)
+        Return sNumero
+    End Function
+
     ''' <summary>The stamp's data into the CFDI section, as the PDF reads it, and the job's outcome.</summary>
-    Private Sub pfCFD_GuardarTimbre(ByVal oTimbre As TimbreFiscalDigital, ByVal oComprobante As Comprobante, ByVal sXML As String)
-        Dim sSello As String = oComprobante.Sello
+    Private Sub pfCFD_GuardarTimbre(ByVal oTimbre As TimbreFiscalDigital, ByVal sSello As String, ByVal sNoCertificado As String, ByVal sXML As String)
         Dim sFecha As String = oTimbre.FechaTimbrado.ToString("yyyy-MM-ddTHH:mm:ss")
         pfwIni_Guardar(sArchivoIni, "CFDI", "UUID", oTimbre.UUID)
         pfwIni_Guardar(sArchivoIni, "CFDI", "FechaTimbrado", sFecha)
-        pfwIni_Guardar(sArchivoIni, "CFDI", "noCertificado", oComprobante.NoCertificado)
+        pfwIni_Guardar(sArchivoIni, "CFDI", "noCertificado", sNoCertificado)
         pfwIni_Guardar(sArchivoIni, "CFDI", "noCertificadoSAT", oTimbre.NoCertificadoSAT)
         pfwIni_Guardar(sArchivoIni, "CFDI", "RfcProvCertif", oTimbre.RfcProvCertif)
         pfwIni_Guardar(sArchivoIni, "CFDI", "selloSAT", oTimbre.SelloSAT)

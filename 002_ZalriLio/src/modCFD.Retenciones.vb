@@ -23,9 +23,7 @@ Partial Module modCFD
 
         sError = "Error al cargar los datos del CFDI de Retenciones"
         Dim oRetencion As Retenciones = pfCFD_Retenciones()
-        Dim sInicio As String = "", sTerminacion As String = "", sSerie As String = "", sNumero As String = ""
-        GarleTia.SelloDigital.leerCER(Path.Combine(oCertificado.Ubic, oCertificado.Cer), sInicio, sTerminacion, sSerie, sNumero)
-        oRetencion.NoCertificado = sNumero
+        oRetencion.NoCertificado = pfCFD_NoCertificado(oCertificado)
 
         ' The complements as the PDF reads them: JSON of the global classes Dividendos and Pagosaextranjeros.
         Dim complementoXML As New List(Of XmlElement)
@@ -53,7 +51,7 @@ Partial Module modCFD
             sError = sError & vbNewLine & sAdvertencias
             Return True
         End If
-        pfCFD_GuardarTimbre(oTimbre, New Comprobante With {.Sello = oRetencion.Sello, .NoCertificado = oRetencion.NoCertificado}, sXML)
+        pfCFD_GuardarTimbre(oTimbre, oRetencion.Sello, oRetencion.NoCertificado, sXML)
         Return False
     End Function
 
