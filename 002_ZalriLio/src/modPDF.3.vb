@@ -502,7 +502,7 @@ Partial Module modPDF
                     If dYRes > dYMax Then dYMax = dYRes
                     dYRes = pfPDF_Impresion(sTitulo, dX, dY, dAnchoValor, dAlto, 1, 2, gfx, gfx2, fontTexto, XBrushes.Black, XBrushes.White, True, False, 3, False, 1)
                     If dYRes > dYMax Then dYMax = dYRes
-                    dYRes = pfPDF_Impresion("RFC :", dX, dY, dAnchoEtiq2, dAlto, 1, 2, gfx, gfx2, fontEtiqueta, XBrushes.Black, XBrushes.White, False, True, 1, True, 1)
+                    dYRes = pfPDF_Impresion("RFC :", dX, dY, dAncho - dAnchoCol - dAnchoValor - dAnchoValor2, dAlto, 1, 2, gfx, gfx2, fontEtiqueta, XBrushes.Black, XBrushes.White, False, True, 1, True, 1)
                     If dYRes > dYMax Then dYMax = dYRes
                     dYRes = pfPDF_Impresion(sCod, dX, dY, dAnchoValor2, dAlto, 1, 2, gfx, gfx2, fontTexto, XBrushes.Black, XBrushes.White, True, False, 3, False, 1)
                     If dYRes > dYMax Then dYMax = dYRes
@@ -514,7 +514,7 @@ Partial Module modPDF
                     If dYRes > dYMax Then dYMax = dYRes
                     dYRes = pfPDF_Impresion(sTitulo, dX, dY, dAnchoValor, dAlto, 1, 2, gfx, gfx2, fontTexto, XBrushes.Black, XBrushes.White, True, False, 3, False, 1)
                     If dYRes > dYMax Then dYMax = dYRes
-                    dYRes = pfPDF_Impresion("CP :", dX, dY, dAnchoEtiq2, dAlto, 1, 2, gfx, gfx2, fontEtiqueta, XBrushes.Black, XBrushes.White, False, True, 1, True, 1)
+                    dYRes = pfPDF_Impresion("CP :", dX, dY, dAncho - dAnchoCol - dAnchoValor - dAnchoValor2, dAlto, 1, 2, gfx, gfx2, fontEtiqueta, XBrushes.Black, XBrushes.White, False, True, 1, True, 1)
                     If dYRes > dYMax Then dYMax = dYRes
                     dYRes = pfPDF_Impresion(sCod, dX, dY, dAnchoValor2, dAlto, 1, 2, gfx, gfx2, fontTexto, XBrushes.Black, XBrushes.White, True, False, 3, False, 1)
                     If dYRes > dYMax Then dYMax = dYRes
