@@ -78,6 +78,7 @@ namespace DALTANEX.Retenciones20
 
             // Each complement is written to its own temporary file and deserialized from there; a
             // Complemento with no Any elements yields no complements and no warning.
+            if (oRetenciones.Complemento != null && oRetenciones.Complemento.Any != null)
             foreach (XmlElement oComplemento in oRetenciones.Complemento.Any)
             {
                 int i = 0;
