@@ -116,5 +116,40 @@ namespace SELBEVIO.Tests
             Assert.Equal(r.comprobante.Sello, doc.DocumentElement.GetAttribute("Sello"));
             Assert.False(File.Exists(r.archivoTemp));
         }
+
+        [Fact]
+        public void CargarTimbreFiscalDigital_NombreRelativoSeLeeDeLaCarpetaTemporal()
+        {
+            Comprobante c = Factura(CsdPrueba.Numero);
+            string xml = Path.Combine(csd.Carpeta, "relativo.xml");
+            var r = Sellar(c, csd.Key, "relativo.xml");
+            string timbre = "<tfd:TimbreFiscalDigital xmlns:tfd=\"http://www.sat.gob.mx/TimbreFiscalDigital\" Version=\"1.1\" " +
+                "UUID=\"0B4D6E21-7A35-4C8F-9E10-2F3A4B5C6D7E\" FechaTimbrado=\"2024-01-15T10:31:05\" RfcProvCertif=\"SPR190613I52\" " +
+                "SelloCFD=\"" + r.comprobante.Sello + "\" NoCertificadoSAT=\"30001000000500003456\" SelloSAT=\"c2VsbG8=\"/>";
+            // The stamping calls write the stamp under the temporary folder.
+            File.WriteAllText(Path.Combine(r.xmlUbicTemp, "relativo.CFDI"), timbre);
+
+            var t = SELBEVIOv40.CFDI_CargarTimbreFiscalDigital(r.comprobante, timbre, Schema, 0, new List<XmlElement>(), r.xmlString, xml,
+                "relativo.CFDI", r.xmlUbicTemp, r.xmlTemp, r.archivoTemp, "", true, null, out DateTime fTimbrado);
+
+            Assert.True(t.timbrado);
+            Assert.Contains("0B4D6E21-7A35-4C8F-9E10-2F3A4B5C6D7E", File.ReadAllText(xml));
+        }
+
+        [Fact]
+        public void CargarTimbreFiscalDigital_TimbreIlegibleNoSeIncrusta()
+        {
+            string xml = Path.Combine(csd.Carpeta, "ilegible.xml");
+            var r = Sellar(Factura(CsdPrueba.Numero), csd.Key, "ilegible.xml");
+            string archivoTimbre = Path.ChangeExtension(xml, "CFDI");
+            File.WriteAllText(archivoTimbre, "<Error>Sin timbre</Error>");
+
+            var t = SELBEVIOv40.CFDI_CargarTimbreFiscalDigital(r.comprobante, "<Error>Sin timbre</Error>", Schema, 0, new List<XmlElement>(), r.xmlString, xml,
+                archivoTimbre, r.xmlUbicTemp, r.xmlTemp, r.archivoTemp, "", true, null, out DateTime fTimbrado);
+
+            Assert.False(t.timbrado);
+            Assert.Contains("No fue posible deserializar el Timbre Fiscal Digital", t.advertencias);
+            Assert.False(File.Exists(xml));
+        }
     }
 }

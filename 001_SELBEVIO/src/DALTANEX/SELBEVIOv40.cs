@@ -30,9 +30,14 @@ namespace DALTANEX
         {
             timbreFiscalDigital = null;
             timbre = "";
-            // CFDI_CreaSello can return null when the signing string is empty. The fields are read
-            // without a check.
+            // CFDI_CreaSello can return null when the signing string is empty. That case ends here
+            // with a warning.
             var resultado = CFDI_CreaSello(comprobante, certificado, xmlNomArchivo, complementos, ubicTemporal, schemaCFDI, ini, iCantComplementos, CSD64, CSDconSecuenciaEscape, configCFDI, fProceso);
+            if (resultado == null)
+            {
+                advertencias = "No ha sido posible crear el sello del comprobante";
+                return false;
+            }
             comprobante = resultado.comprobante;
             advertencias = resultado.advertencias;
             string xmlString = resultado.xmlString;
@@ -171,7 +176,7 @@ namespace DALTANEX
 		/// Builds a payroll invoice and starts stamping without waiting. estadoCfdi only reports
 		/// whether stamping was requested, never its result. The output name is RFC + "_" + Serie +
 		/// Folio, with the folio left-padded with '0' to 3 characters: folio "7" gives "007", and
-		/// "1234" stays as is.
+		/// "1234" stays as is. It is placed in ubicaciónArchivos when one is given.
 		/// </summary>
 		public static void CFDI_CreaXML_Async(int IdCFDI, Comprobante comprobante, Nomina nomina, Certificado certificado, string ubicaciónArchivos, string API_KEY, bool timbrarCFDI, bool servidor1, CFDI_Configuracion configCFDI, int iCantComplementos, string CSD64, bool CSDconSecuenciaEscape, bool agregarTFD, out string xmlNomArchivo, out EstadoCfdi estadoCfdi)
         {
@@ -181,6 +186,8 @@ namespace DALTANEX
 			if (comprobante.Serie != null && comprobante.Serie != "")
 			    xmlNomArchivo += comprobante.Serie;
 			xmlNomArchivo += comprobante.Folio.PadLeft(3, '0');
+			if (ubicaciónArchivos != null && ubicaciónArchivos != "")
+			    xmlNomArchivo = M.Combine(ubicaciónArchivos, xmlNomArchivo);
 			List<XmlElement> complementoXML = new List<XmlElement>();
 			Complementos complementos = Complementos.nomina12;
             // The CFDI 4.0 pair is kept in NuevoSchema, because CFDI_CreaComplemento overwrites
@@ -191,6 +198,9 @@ namespace DALTANEX
             // entry.
             var xElement = CFDI_CreaComplemento(CFDI_Complementos.nomina12, nomina, out schemaCFDI);
             complementoXML.Add(xElement);
+            ComprobanteComplemento complnomina = new ComprobanteComplemento();
+            complnomina.Any = complementoXML.ToArray();
+            comprobante.Complemento = complnomina;
 			NuevoSchema += " " + schemaCFDI;
 			// Progress and the INI trace are off here (null form, empty ini), so this path reports
 			// nothing while running.
@@ -226,8 +236,8 @@ namespace DALTANEX
             string archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_1.xml");
             string xmlString = "";
             string CadenaOriginal = null;
-            // The form is shown before any work starts. Only the path without stamping closes it.
-            // On the stamping path the asynchronous callback receives it.
+            // The form is shown before any work starts. Every path closes it before it returns or
+            // throws; the stamping path closes it once the request is started.
             var proceso = new frmProceso();
             proceso.Show();
             proceso.Text = "Generación de Comprobante Fiscal Digital a través de Internet";
@@ -268,6 +278,8 @@ namespace DALTANEX
 			    advertencias = showmessage + "\n" + comprobante.Complemento.ToString();
 			    archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_error.txt");
 			    System.IO.File.WriteAllText(archivoTemp, advertencias);
+			    proceso.Close();
+			    proceso.Dispose();
 			    throw new NullReferenceException(showmessage);
 			}
 			DALTANEX.SELBEVIOv40.proceso(proceso, CadenaOriginal, 15, "Carga de complementos");
@@ -309,6 +321,8 @@ namespace DALTANEX
 				    advertencias = showmessage + "\n" + nomina.ToString();
 				    archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_error.txt");
 				    System.IO.File.WriteAllText(archivoTemp, advertencias);
+				    proceso.Close();
+				    proceso.Dispose();
 				    throw new NullReferenceException(showmessage);
 				}
 			}
@@ -334,6 +348,8 @@ namespace DALTANEX
 				advertencias = showmessage + "\n" + complementos.ToString();
 				archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_error.txt");
 				System.IO.File.WriteAllText(archivoTemp, advertencias);
+				proceso.Close();
+				proceso.Dispose();
 				throw new NullReferenceException(showmessage);
 			}
 			// Crear la cadena original
@@ -344,6 +360,8 @@ namespace DALTANEX
 			// Verificar si se obtuvo la cadena original, sino terminar aquí
 			if (resultado == "")
 			{
+				proceso.Close();
+				proceso.Dispose();
 				return false;
 			}
             // Creación del sello digital
@@ -391,6 +409,8 @@ namespace DALTANEX
 					advertencias = showmessage + "\n" + comprobante.Sello.ToString();
 				archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_error.txt");
 				System.IO.File.WriteAllText(archivoTemp, advertencias);
+				proceso.Close();
+				proceso.Dispose();
 				throw new NullReferenceException(showmessage);
 			}
 			// Se debe hacer el timbrado del comprobante
@@ -406,7 +426,9 @@ namespace DALTANEX
                     // returns without sending. Exceptions raised later inside the callback do not
                     // reach this try block.
                     CFDI_Timbrado_Async(IdCFDI, comprobante, API_KEY, true, xmlString, timbreNomArchivo, xmlUbicTemp, xmlTemp,
-                                                      archivoTemp, schemaCFDI, complementos, complementoXML, xmlNomArchivo, ini, agregarTFD, proceso);
+                                                      archivoTemp, schemaCFDI, complementos, complementoXML, xmlNomArchivo, ini, agregarTFD, null);
+                    proceso.Close();
+                    proceso.Dispose();
                     return true;                    
 				}
 				catch (Exception ex2)
@@ -416,6 +438,8 @@ namespace DALTANEX
 					advertencias = showmessage + "\n" + advertenciasTmbr;
 					archivoTemp = M.Combine(xmlUbicTemp, xmlTemp + "_error.txt");
 					System.IO.File.WriteAllText(archivoTemp, advertencias);
+					proceso.Close();
+					proceso.Dispose();
 					throw new NullReferenceException(showmessage);
 				}
 			}
@@ -1407,8 +1431,8 @@ namespace DALTANEX
 			// Verificar si se obtuvo la cadena original, sino terminar aquí
 			if (resultado == "")
 			{
-			    // An empty signing string stops before signing. CFDI_CreaXML does not test for
-			    // null and reads its fields next.
+			    // An empty signing string stops before signing. CFDI_CreaXML turns that into a
+			    // warning and false.
 			    return null;
 			}
 			// Creación del sello digital
@@ -1881,9 +1905,9 @@ namespace DALTANEX
 			proceso(fProceso, ini, 90, "Creando Timbrado");
 			try
 			{
-				// The stamp is read from timbreNomArchivo as given, not from xmlUbicTemp. See
-				// CFDI_Timbrado for why both paths are the same when the name is rooted.
-				StreamReader st1 = new StreamReader(timbreNomArchivo);
+				// The stamp is read from timbreNomArchivo combined with xmlUbicTemp, the same path
+				// the stamping calls write it to.
+				StreamReader st1 = new StreamReader(M.Combine(xmlUbicTemp, timbreNomArchivo));
 				XmlSerializer deserializer = new XmlSerializer(typeof(TimbreFiscalDigital));
 				timbreFiscalDigital = (TimbreFiscalDigital)deserializer.Deserialize(st1);
 				st1.Close();
@@ -1893,8 +1917,10 @@ namespace DALTANEX
 				blnComprobado = false;
 				advertencias = "No fue posible deserializar el Timbre Fiscal Digital. " + ex.Message;
 			}
-			// timbreFiscalDigital stays null when deserialization failed, so this line needs a
-			// successful read.
+			// timbreFiscalDigital stays null when deserialization failed. The failure is then
+			// reported without embedding the stamp.
+			if (timbreFiscalDigital == null)
+			    return new IRespuestaCargarTimbreFiscalDigital() { comprobante = comprobante, timbreFiscalDigital = timbreFiscalDigital, advertencias = advertencias, timbrado = false };
 			fTimbrado = timbreFiscalDigital.FechaTimbrado;
 			proceso(fProceso, ini, 91, "Creando Timbrado");
 			//Carga del fecha/hora de timbrado
@@ -2031,6 +2057,8 @@ namespace DALTANEX
 					}
 				}
 			}
+			if (timbreFiscalDigital == null)
+			    return new IRespuestaCargarTimbreFiscalDigital_Retenciones() { retencion = retencion, timbreFiscalDigital = timbreFiscalDigital, advertencias = advertencias, timbrado = false };
 			fTimbrado = timbreFiscalDigital.FechaTimbrado;
 			proceso(fProceso, ini, 91, "Creando Timbrado Retenciones");
 			//Carga del fecha/hora de timbrado
