@@ -392,7 +392,8 @@ namespace EVVOLIO
         }
 
         /// <summary>
-        /// Same invoice and base payroll data as CargarDatosPrueba2. It adds EntidadSNCF,
+        /// Same base invoice and payroll data as CargarDatosPrueba2, with the other payment
+        /// included in the invoice amounts. It adds EntidadSNCF,
         /// Sindicalizado, Banco, SubContratacion, AccionesOTitulos, HorasExtra,
         /// JubilacionPensionRetiro, SeparacionIndemnizacion, OtrosPagos and Incapacidades, so those
         /// optional nodes are populated. Main and timbrar both use this builder.
@@ -421,11 +422,11 @@ namespace EVVOLIO
             c.FormaPago = "99";
             c.NoCertificado = numero;
             c.CondicionesDePago = null;
-            c.SubTotal = 3179.94M;
+            c.SubTotal = 4725.53M;
             c.Descuento = 208.07M;
-            // As in the other payroll sample, 3179.94 − 208.07 = 2971.87, matching the perception
-            // and deduction totals below.
-            c.Total = 2971.87M;
+            // 3179.94 of perceptions plus 1545.59 of other payments gives 4725.53, and
+            // 4725.53 − 208.07 = 4517.46, matching the payroll totals below.
+            c.Total = 4517.46M;
             c.Moneda = "MXN";
             c.TipoCambio = 1M;
             c.TipoDeComprobante = "N";
@@ -447,8 +448,8 @@ namespace EVVOLIO
             ComprobanteConcepto c_001 = new ComprobanteConcepto();
             c_001.NoIdentificacion = null;
             c_001.Cantidad = 1;
-            c_001.ValorUnitario = 3179.94M;
-            c_001.Importe = 3179.94M;
+            c_001.ValorUnitario = 4725.53M;
+            c_001.Importe = 4725.53M;
             c_001.Descuento = 208.07M;
             c_001.ClaveProdServ = "84111505";
             c_001.Descripcion = "Pago de nómina";
@@ -469,7 +470,7 @@ namespace EVVOLIO
             nomina.NumDiasPagados = 194.170M;
             nomina.TotalPercepciones = 3179.94M;
             nomina.TotalDeducciones = 208.07M;
-            nomina.TotalOtrosPagos = 0M;
+            nomina.TotalOtrosPagos = 1545.59M;
 
             nomina.Emisor = new NominaEmisor();
             nomina.Emisor.Curp = null;
