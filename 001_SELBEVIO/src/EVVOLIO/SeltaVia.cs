@@ -31,8 +31,13 @@ namespace EVVOLIO
             timbreFiscalDigital = null;
             timbre = "";
 
-            // A null result from an empty cadena original throws on the next line.
+            // A null result from an empty cadena original ends here with a warning.
             IResultadoSellado resultadoSellado = CFDI_CreaSello(comprobante, certificado, xmlNomArchivo, complementos, ubicTemporal, schemaCFDI, ini, configCFDI, fProceso);
+            if (resultadoSellado == null)
+            {
+                advertencias = "No ha sido posible crear el sello del comprobante";
+                return false;
+            }
             comprobante = resultadoSellado.comprobante;
             advertencias = resultadoSellado.advertencias;
 
@@ -153,14 +158,15 @@ namespace EVVOLIO
 
             // Llenar los datos necesarios del Comprobante
             estadoCfdi = timbrarCFDI ? EstadoCfdi.EnProceso : EstadoCfdi.PreVer;
-            // The name has no folder or extension, so the ".cad" and ".CFDI" files derived from it
-            // land in the current directory.
+            // The name has no extension; it is placed in ubicaciónArchivos when one is given.
             xmlNomArchivo = comprobante.Emisor.Rfc + "_";
             if (comprobante.Serie != null && comprobante.Serie != "")
                 xmlNomArchivo += comprobante.Serie;
             // PadLeft only pads: "7" becomes "007" and "1234" stays "1234". A null Folio throws
             // here.
             xmlNomArchivo += comprobante.Folio.PadLeft(3, '0');
+            if (ubicaciónArchivos != null && ubicaciónArchivos != "")
+                xmlNomArchivo = Path.Combine(ubicaciónArchivos, xmlNomArchivo);
             List<XmlElement> complementoXML = new List<XmlElement>();
             Complementos complementos = Complementos.nomina12;
             string schemaCFDI = "http://www.sat.gob.mx/cfd/3 http://www.sat.gob.mx/sitio_internet/cfd/3/cfdv33.xsd";
@@ -169,6 +175,7 @@ namespace EVVOLIO
             string schemaActual;
             XmlElement complementoActual = CFDI_CreaComplemento(CFDI_Complementos.nomina12, nomina, out schemaActual);
             complementoXML.Add(complementoActual);
+            comprobante.Complemento = new ComprobanteComplemento[] { new ComprobanteComplemento() { Any = complementoXML.ToArray() } };
 
             // xsi:schemaLocation is one space-separated list of namespace and XSD pairs, so every
             // complement pair is appended after the CFDI pair.
@@ -266,6 +273,8 @@ namespace EVVOLIO
             {
                 string mensaje = "Error al copiar los complementos del CFDI" +
                                     "\nError: " + excep.Message;
+                fProceso.Close();
+                fProceso.Dispose();
                 TimbreStemp = mensaje + "\n" + comprobante.Complemento.ToString();
                 arTemp = Path.Combine(ubicTemp, xmlTemp + "_error.txt");
                 File.WriteAllText(arTemp, TimbreStemp);
@@ -322,6 +331,8 @@ namespace EVVOLIO
                                      "\nError: " + excep.Message;
                     if (excep.InnerException != null)
                         mensaje += ", " + excep.InnerException.Message;
+                    fProceso.Close();
+                    fProceso.Dispose();
                     TimbreStemp = mensaje + "\n" + nomina.ToString();
                     arTemp = Path.Combine(ubicTemp, xmlTemp + "_error.txt");
                     File.WriteAllText(arTemp, TimbreStemp);
@@ -348,6 +359,8 @@ namespace EVVOLIO
                 mensaje += "\nError: " + excep.Message;
                 if (excep.InnerException != null)
                     mensaje += ", " + excep.InnerException.Message;
+                fProceso.Close();
+                fProceso.Dispose();
                 TimbreStemp = mensaje + "\n" + complementos.ToString();
                 arTemp = Path.Combine(ubicTemp, xmlTemp + "_error.txt");
                 File.WriteAllText(arTemp, TimbreStemp);
@@ -359,9 +372,13 @@ namespace EVVOLIO
             // TimbreStemp is overwritten here, so folder creation warnings recorded earlier are
             // lost.
             string CadenaOrigenal = CFDI_CreaCadenaOriginal(arTemp, xmlTemp, ubicTemp, ubicTemporal, xmlNomArchivo, null, configCFDI, fProceso, out TimbreStemp);
-            // An empty cadena original returns false without closing the progress form.
+            // An empty cadena original closes the progress form and returns false.
             if (CadenaOrigenal == "")
+            {
+                fProceso.Close();
+                fProceso.Dispose();
                 return false;
+            }
 
             // Crear Sello Digital
             proceso(fProceso, null, 60, "Creando Sello Digital");
@@ -417,6 +434,8 @@ namespace EVVOLIO
                 // about the .NET Framework version; changing either text breaks the hint.
                 if (excep.Message.Contains("El protocolo de seguridad solicitado no es compatible"))
                     mensaje += (" \n" + "Verifique la instalación del complemento .NET Framework 4.6.2");
+                fProceso.Close();
+                fProceso.Dispose();
                 // Only one of these two lines survives: when Sello is set it overwrites the
                 // certificate text, so the error file then holds the seal.
                 if (comprobante.Certificado != null)
@@ -437,11 +456,12 @@ namespace EVVOLIO
 
                 try
                 {
-                    // The request always goes to the asynchronous path with servidor1 = true, and
-                    // complementoXML is passed as null. When the continuation calls
-                    // CFDI_CargarTimbreFiscalDigital, adding to it throws there.
+                    // The request always goes to the asynchronous path with servidor1 = true. The
+                    // complement elements already in the CFDI are passed so the continuation keeps
+                    // them next to the TFD; the progress form is not passed, as it is closed here.
                     CFDI_Timbrado_Async(IdCFDI, comprobante, API_KEY, true, xmlString, timbreNomArchivo, ubicTemp, xmlTemp, arTemp, schemaCFDI, complementos, 
-                                        null, xmlNomArchivo, null, fProceso);
+                                        (comprobante.Complemento ?? new ComprobanteComplemento[0]).Where(c => c != null && c.Any != null).SelectMany(c => c.Any).ToList(),
+                                        xmlNomArchivo, null, null);
                 }
                 catch (Exception excep)
                 {
@@ -449,6 +469,8 @@ namespace EVVOLIO
                     mensaje += "\nError: " + excep.Message;
                     if (excep.InnerException != null)
                         mensaje += ", " + excep.InnerException.Message;
+                    fProceso.Close();
+                    fProceso.Dispose();
                     TimbreStemp = mensaje + "\n" + TimbreFiscal;
                     arTemp = Path.Combine(ubicTemp, xmlTemp + "_error.txt");
                     File.WriteAllText(arTemp, TimbreStemp);
@@ -469,8 +491,10 @@ namespace EVVOLIO
                 return true;
             }
 
-            // Reached only on the stamping path, which returns before the stamped file exists and
-            // leaves the progress form open.
+            // Reached only on the stamping path, which returns before the stamped file exists; the
+            // progress form is closed here.
+            fProceso.Close();
+            fProceso.Dispose();
             return true;
         }
 
@@ -1869,11 +1893,9 @@ namespace EVVOLIO
 
             XmlDocument node1 = new XmlDocument();
             node1.LoadXml(xmlActual);
-            // CreateTextNode returns a node that is never appended, and Save(Console.Out) writes
-            // the document to the console. The returned string is xmlActual reserialized, without
-            // the complement.
-            node1.CreateTextNode(xmlString);
-            node1.Save(Console.Out);
+            // The complement element is imported and appended to the root of xmlActual, and the
+            // returned string is the combined document.
+            node1.DocumentElement.AppendChild(node1.ImportNode(miXML.DocumentElement, true));
 
             System.IO.StringWriter sw = new System.IO.StringWriter();
             System.Xml.XmlWriter xw = System.Xml.XmlWriter.Create(sw);
@@ -1891,8 +1913,8 @@ namespace EVVOLIO
 
             XmlDocument miXML = new XmlDocument();
             miXML.LoadXml(xmlActual);
-            // ImportNode does not insert the node; the result contains only xmlActual's root.
-            miXML.ImportNode(xmlComplemento.DocumentElement, true);
+            // The imported complement is appended to xmlActual's root before it is returned.
+            miXML.DocumentElement.AppendChild(miXML.ImportNode(xmlComplemento.DocumentElement, true));
             return new XmlElement[] { miXML.ImportNode(miXML.DocumentElement, true) as XmlElement };
         }
 
@@ -2210,8 +2232,8 @@ namespace EVVOLIO
             proceso(fProceso, ini, 49, "Creando Cadena Original. Datos del ensamblado. Inicio Procedimiento.");
             string CadenaOrigenal = CFDI_CreaCadenaOriginal(arTemp, xmlTemp, ubicTemp, ubicTemporal, xmlNomArchivo, ini, configCFDI, fProceso,
                                                             out TimbreStemp);
-            // An empty cadena original returns null, and callers such as CFDI_CreaXML then
-            // dereference the result directly.
+            // An empty cadena original returns null; CFDI_CreaXML turns that into a warning and
+            // false.
             if (CadenaOrigenal == "")
                 return null;
 
@@ -2661,9 +2683,10 @@ namespace EVVOLIO
                 if (!dlgtimbrado)
                 {
                     string xmlErrorTemp = Path.Combine(xmlUbicTemp, xmlTemp + "_error.xml");
-                    // In the retentions flow archivoTemp (the _1 path) is never written, so this
-                    // Move throws FileNotFoundException instead of returning false.
-                    File.Move(archivoTemp, xmlErrorTemp);
+                    // In the retentions flow archivoTemp (the _1 path) is never written, so the
+                    // move is guarded.
+                    if (File.Exists(archivoTemp))
+                        File.Move(archivoTemp, xmlErrorTemp);
                     subEliminarArchio(archivoTemp);
                     advertencias = "No fue posible realizar el timbrado";
                     return false;
@@ -2822,11 +2845,9 @@ namespace EVVOLIO
             proceso(fProceso, ini, 90, "Creando Timbrado");
             try
             {
-                // This reads timbreNomArchivo exactly as passed, while the timbrado step wrote
-                // Path.Combine(xmlUbicTemp, timbreNomArchivo). The two are the same file only when
-                // timbreNomArchivo is rooted, since Path.Combine returns a rooted second argument
-                // unchanged.
-                System.IO.StreamReader reader = new System.IO.StreamReader(timbreNomArchivo);
+                // Read from Path.Combine(xmlUbicTemp, timbreNomArchivo), the path the timbrado step
+                // wrote; a rooted timbreNomArchivo is returned unchanged by Path.Combine.
+                System.IO.StreamReader reader = new System.IO.StreamReader(Path.Combine(xmlUbicTemp, timbreNomArchivo));
                 XmlSerializer xmlSerializer_tfd = new XmlSerializer(typeof(TimbreFiscalDigital));
                 timbreFiscalDigital = (TimbreFiscalDigital)xmlSerializer_tfd.Deserialize(reader);
                 reader.Close();
