@@ -14,10 +14,11 @@ namespace SELBEVIO
     {
         /// <summary>
         /// Shared static state: concurrent calls to Timbrar_1 overwrite the same response and
-        /// signal, so calls must not overlap.
+        /// signal, so calls are serialized with oLlamadaTimbre1.
         /// </summary>
         static RespuestaTimbre2 respTimbre1;
         static ManualResetEvent oSignalEvent = new ManualResetEvent(false);
+        static SemaphoreSlim oLlamadaTimbre1 = new SemaphoreSlim(1, 1);
 
         /// <summary>
         /// Timbrar un CFDI por medio del servidor 1, 2
@@ -30,13 +31,12 @@ namespace SELBEVIO
         public static async Task<string> Timbrar_1(string rfcEmisor, string API_KEY, string sCFDI, int i)
         {
             string timbre = "";
+            await oLlamadaTimbre1.WaitAsync();
             try
             {
 
-                // This thread only sets the signal, so WaitOne can return before the server
-                // replies and read a stale or null response.
-                Thread backGroundThread = new Thread(new ThreadStart(EventoTerminado));
-                backGroundThread.Start();
+                // The signal is set only by the completion handler once the server replies.
+                oSignalEvent.Reset();
                 
                 advanswsdl serv = new advanswsdl();
 
@@ -60,6 +60,10 @@ namespace SELBEVIO
             catch(Exception er)
             {
                 throw new NullReferenceException("Error en el timbrado Advans 33, " + er.Message);
+            }
+            finally
+            {
+                oLlamadaTimbre1.Release();
             }
             return timbre;
         }
@@ -89,12 +93,12 @@ namespace SELBEVIO
         /// <returns></returns>
         public static async Task<string> Timbrar_3(string rfcEmisor, string API_KEY, string sCFDI, int i)
         {
-            // If the completed event has not fired before return, the caller receives "EnEspera"
-            // instead of a stamp.
+            // Placeholder until the completed event supplies the stamp.
             string timbre = "EnEspera";
             try
             {
                 EVVOLIO.ws40pAdvans.RespuestaTimbre2 respTimbre3 = new EVVOLIO.ws40pAdvans.RespuestaTimbre2();
+                TaskCompletionSource<string> tcsTimbre3 = new TaskCompletionSource<string>();
 
                 EVVOLIO.ws40pAdvans.advanswsdl serv = new EVVOLIO.ws40pAdvans.advanswsdl();
                 serv.UserAgent = rfcEmisor;
@@ -106,7 +110,7 @@ namespace SELBEVIO
                         if (respTimbre3.Code == "200" || respTimbre3.Code == "307")
                         {
                             timbre = respTimbre3.CFDI;
-                            EventoTerminado();
+                            tcsTimbre3.TrySetResult(respTimbre3.CFDI);
                         }
                         else
                             throw new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: "
@@ -114,16 +118,14 @@ namespace SELBEVIO
                     }
                     catch (Exception er)
                     {
-                        // Thrown inside the completion handler, this exception is not caught by
-                        // the surrounding try of Timbrar_3.
-                        throw new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: "
-                            + er.Message);
+                        // Passed to the awaiting caller through the completion source.
+                        tcsTimbre3.TrySetException(new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: "
+                            + er.Message));
                     }
                 };
                 await Task.Run(() => serv.timbrar2Async(API_KEY, sCFDI));
-                // WaitAll with no tasks returns immediately; it does not wait for the completion
-                // event.
-                Task.WaitAll();
+                // Waits for the completion event to supply the stamp or the error.
+                timbre = await tcsTimbre3.Task;
             }
             catch (Exception er)
             {
@@ -164,7 +166,9 @@ namespace SELBEVIO
 
         private static void Serv_timbrar2Completed_1(object sender, timbrar2CompletedEventArgs e)
         {
-            respTimbre1 = e.Result;
+            // A failed call leaves no result; its error is handed on as the reply, so Timbrar_1
+            // reports it instead of waiting.
+            respTimbre1 = e.Error == null ? e.Result : new RespuestaTimbre2() { Code = "", Message = e.Error.Message };
             EventoTerminado();
         }
 
