@@ -56,10 +56,11 @@ namespace SELBEVIO
                     }
                     catch (Exception er)
                     {
-                        // Raised on the completion thread, so it does not reach the caller of
-                        // Timbrar_3.
-                        throw new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: "
+                        // Reported on the completion thread; the callback receives null so the caller
+                        // of Timbrar_3 learns of the failure.
+                        Console.WriteLine("Error en el timbrado Advans 33p, respuesta del servidor: "
                             + er.Message);
+                        _onCompleted?.Invoke(null);
                     }
                 };
                 serv.timbrar2Completed += manejador;
@@ -109,8 +110,9 @@ namespace SELBEVIO
                     }
                     catch (Exception er)
                     {
-                        throw new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: "
+                        Console.WriteLine("Error en el timbrado Advans 33p, respuesta del servidor: "
                             + er.Message);
+                        _onCompleted?.Invoke(null);
                     }
                 };
                 serv.timbrar2Completed += manejador;
@@ -124,7 +126,7 @@ namespace SELBEVIO
         }
 
         /// <summary>
-        /// Registers the callback that receives the stamped CFDI on success.
+        /// Registers the callback that receives the stamped CFDI on success, or null on failure.
         /// </summary>
         public void Then(Action<string> predicate)
         {
