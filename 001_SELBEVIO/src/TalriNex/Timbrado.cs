@@ -35,13 +35,20 @@ namespace TalriNex
             DateTime tActual = DateTime.Now;
             EVVOLIO.IResultadoSellado resultadoSellado = SeltaVia.CFDI_CreaSello(comprobante, certificado, xmlNomArchivo, complementos,
                 ubicTemporal, schemaCFDI, ini, configCFDI, fProceso);
+            if (resultadoSellado == null)
+            {
+                timbreFiscalDigital = null;
+                timbre = null;
+                advertencias = "No ha sido posible crear el sello del comprobante";
+                return false;
+            }
 
             DateTime tActual2 = DateTime.Now;
             string respuesta = string.Format("Sellado: {0}", (tActual2 - tActual).TotalSeconds);
 
             using (HttpClient client = new HttpClient())
             {
-                var url = url_local;
+                var url = url_fe;
                 if (programa == Programas.NomiExpress)
                 {
                     timbreFiscalDigital = null;
@@ -86,7 +93,7 @@ namespace TalriNex
                         var comC = new ComprobanteConceptoComplementos();
                         comC.claveProdServ = con.ClaveProdServ;
                         comC.importe = con.Importe;
-                        var jsonC = JsonConvert.SerializeObject(con.ComplementoConcepto.Any);
+                        var jsonC = con.ComplementoConcepto != null ? JsonConvert.SerializeObject(con.ComplementoConcepto.Any) : null;
                         comC.ComprobanteConceptoComplementoConcepto = jsonC;
                         completo.ConceptoComplementos.Add(comC);
                         con.ComplementoConcepto = null;
@@ -99,7 +106,7 @@ namespace TalriNex
                 completo2.IncluyeComplementos = IncluyeComplementos.IncuyeSello;
 
                 var datos = JsonConvert.SerializeObject(completo);
-                var datosEncoded = Encoding.Default.GetBytes(datos);
+                var datosEncoded = Encoding.UTF8.GetBytes(datos);
                 respuesta += string.Format("/n Cargar contenido: {0}", (DateTime.Now - tActual).TotalSeconds);
 
                 HttpContent content = new StringContent(Encoding.UTF8.GetString(datosEncoded), Encoding.UTF8, "application/json");
@@ -189,6 +196,7 @@ namespace TalriNex
             EVVOLIO.wsSAT_ConsultaCFDI.Acuse acuse = new EVVOLIO.wsSAT_ConsultaCFDI.Acuse();
 
             EVVOLIO.wsSAT_ConsultaCFDI.ConsultaCFDIService satService = new EVVOLIO.wsSAT_ConsultaCFDI.ConsultaCFDIService();
+            var tcs = new TaskCompletionSource<EVVOLIO.wsSAT_ConsultaCFDI.Acuse>();
             try
             {
                 satService.ConsultaCompleted += (sender, e) =>
@@ -196,14 +204,15 @@ namespace TalriNex
                     try
                     {
                         acuse = e.Result;
+                        tcs.TrySetResult(acuse);
                     }
                     catch (Exception ex)
                     {
-                        throw new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: " + ex.Message);
+                        tcs.TrySetException(new NullReferenceException("Error en el timbrado Advans 33p, respuesta del servidor: " + ex.Message));
                     }
                 };
-                await Task.Run(() => { satService.ConsultaAsync(expresionImpresa); });
-                Task.WaitAll();
+                await Task.Run(() => { satService.ConsultaAsync(expresionImpresa); }).ConfigureAwait(false);
+                acuse = await tcs.Task.ConfigureAwait(false);
                 return acuse;
             }
             catch (Exception ex)
