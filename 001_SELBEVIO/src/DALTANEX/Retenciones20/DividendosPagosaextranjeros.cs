@@ -1,7 +1,7 @@
 using System.Xml.Serialization;
 
 // Complementos de Retenciones Dividendos y Pagos a extranjeros (espacio de nombres global): los
-// usan el motor (typeof) y el PDF de la parte VB (modPDF.15.vb los lee de JSON).
+// usan el motor (typeof) y el PDF de la parte VB (modPDF.DividendosPagosAExtranjeros.vb los lee de JSON).
 
 [XmlType(AnonymousType = true, Namespace = "http://www.sat.gob.mx/esquemas/retencionpago/1/dividendos")]
 [XmlRoot(Namespace = "http://www.sat.gob.mx/esquemas/retencionpago/1/dividendos", IsNullable = false)]
