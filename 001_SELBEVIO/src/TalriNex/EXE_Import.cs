@@ -69,8 +69,7 @@ namespace TalriNex
 
                 url = url_local;
                 url += "api/usuarios/" + dat.id.ToString() + "/" + dat.key + "/" + dat.usuario;
-                var datos2 = Encoding.UTF8.GetBytes(us);
-                HttpContent content = new StringContent(Encoding.UTF8.GetString(datos2), Encoding.UTF8, "application/json");
+                HttpContent content = new StringContent(us, Encoding.UTF8, "application/json");
                 HttpResponseMessage response2 = client.PutAsync(url, content).Result;  // Blocking call!
                 if (response2.IsSuccessStatusCode)
                 {
@@ -96,8 +95,7 @@ namespace TalriNex
                 var url = url_local;
                 client.BaseAddress = new Uri(url);
                 url = url + "api/empresas/" + dat.id.ToString() + "/" + dat.key + "/" + dat.usuario;
-                var datos2 = Encoding.UTF8.GetBytes(em);
-                HttpContent content = new StringContent(Encoding.UTF8.GetString(datos2), Encoding.UTF8, "application/json");
+                HttpContent content = new StringContent(em, Encoding.UTF8, "application/json");
                 HttpResponseMessage response2 = client.PutAsync(url, content).Result;  // Blocking call!
                 if (response2.IsSuccessStatusCode)
                 {

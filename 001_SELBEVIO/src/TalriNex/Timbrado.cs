@@ -80,10 +80,7 @@ namespace TalriNex
                     completo.Comprobante.Complemento = null;
                 }
 
-                if(
-                    ((System.Enum)complementos).HasFlag((System.Enum)SeltaVia.Complementos.iedu)
-                    || ((System.Enum)complementos).HasFlag((System.Enum)SeltaVia.Complementos.terceros11)
-                    )
+                if (complementos.HasFlag(SeltaVia.Complementos.iedu) || complementos.HasFlag(SeltaVia.Complementos.terceros11))
                 {
                     completo.ConceptoComplementos = new List<ComprobanteConceptoComplementos>();
 
@@ -106,10 +103,9 @@ namespace TalriNex
                 completo2.IncluyeComplementos = IncluyeComplementos.IncuyeSello;
 
                 var datos = JsonConvert.SerializeObject(completo);
-                var datosEncoded = Encoding.UTF8.GetBytes(datos);
                 respuesta += string.Format("/n Cargar contenido: {0}", (DateTime.Now - tActual).TotalSeconds);
 
-                HttpContent content = new StringContent(Encoding.UTF8.GetString(datosEncoded), Encoding.UTF8, "application/json");
+                HttpContent content = new StringContent(datos, Encoding.UTF8, "application/json");
 
                 HttpResponseMessage response = client.PostAsync(url, content).Result;  // Blocking call!
                 if (response.IsSuccessStatusCode)
