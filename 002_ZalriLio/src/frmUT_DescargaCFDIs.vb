@@ -211,7 +211,7 @@ Public Class frmUT_DescargaCFDIs
         pfwIni_Guardar(sArchivoIni, "ACE", "PROCESO", "T", False)
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmUT_DescargaCFDIs_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If subCargarDatos() Then cmdDescargar.Enabled = False
     End Sub
 

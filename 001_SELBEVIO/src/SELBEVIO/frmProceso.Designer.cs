@@ -63,7 +63,7 @@ namespace SELBEVIO
             this.Name = "frmProceso";
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
             this.Text = "Generación de Comprobante Fiscal Digital a través de Internet";
-            this.Load += new System.EventHandler(this.Form1_Load);
+            this.Load += new System.EventHandler(this.frmProceso_Load);
             this.ResumeLayout(false);
             this.PerformLayout();
         }

@@ -10,7 +10,7 @@ namespace SELBEVIO
             InitializeComponent();
         }
 
-        private void Form1_Load(object sender, EventArgs e)
+        private void frmProceso_Load(object sender, EventArgs e)
         {
 
         }
