@@ -60,9 +60,9 @@ Module CFDI_Complementos
 
     complementoCE20.NumCertificadoOrigen = CVTextoCfdi(pfwIni_Leer(sArchivoIni, sTmp, "NumCertificadoOrigen", ""))
     complementoCE20.NumeroExportadorConfiable = CVTextoCfdi(pfwIni_Leer(sArchivoIni, sTmp, "NumeroExportadorConfiable", ""))
-    ' Incoterm does not go through CVTextoCfdi, so a "-" value is kept and flagged as specified,
-    ' unlike MotivoTraslado above.
-    complementoCE20.Incoterm = pfwIni_Leer(sArchivoIni, sTmp, "Incoterm", "")
+    ' Incoterm goes through CVTextoCfdi, so a "-" value leaves it unspecified, as with
+    ' MotivoTraslado above.
+    complementoCE20.Incoterm = CVTextoCfdi(pfwIni_Leer(sArchivoIni, sTmp, "Incoterm", ""))
     complementoCE20.IncotermSpecified = Not String.IsNullOrEmpty(complementoCE20.Incoterm)
 
     ' These two values have no blank handling. CDec of an empty string throws, so TipoCambioUSD
@@ -225,10 +225,10 @@ Module CFDI_Complementos
 
       pfwIni_Guardar(modCFD.sArchivoIni, "ACE", "Avance", String.Format("Datos del Complemento de Comercio Exterior 2.0 (Me{0}c)", i4 + 1), True)
       Dim i5 As Short = 0
-      ' Description entries are read from suffix 01 up to Descripciones-1, and suffix 00 is never
-      ' read. For example, Descripciones=3 reads Marca_01 and Marca_02 with their Modelo,
-      ' SubModelo and NumeroSerie keys, so at most two entries are added.
-      For i6 As Integer = 1 To Descripciones - 1
+      ' Description entries are read from suffix 00 up to Descripciones-1. For example,
+      ' Descripciones=3 reads Marca_00, Marca_01 and Marca_02 with their Modelo,
+      ' SubModelo and NumeroSerie keys, so at most three entries are added.
+      For i6 As Integer = 0 To Descripciones - 1
         Dim complementoCE20DescripcionesEspecificas As New ComercioExterior20.ComercioExteriorMercanciaDescripcionesEspecificas()
 
         pfwIni_Guardar(modCFD.sArchivoIni, "ACE", "Avance", String.Format("Datos del Complemento de Comercio Exterior 2.0 (Me{0}c1)", i4 + 1), True)
@@ -319,7 +319,7 @@ Module CFDI_Complementos
     complementoCartaPorte.Version = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "Version")
 
     complementoCartaPorte.TranspInternac = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "TranspInternac")
-    complementoCartaPorte.EntradaSalidaMerc = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "EntradaSalidaMerc", complementoCartaPorte.ViaEntradaSalidaSpecified)
+    complementoCartaPorte.EntradaSalidaMerc = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "EntradaSalidaMerc")
     complementoCartaPorte.PaisOrigenDestino = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "PaisOrigenDestino", complementoCartaPorte.PaisOrigenDestinoSpecified)
     complementoCartaPorte.ViaEntradaSalida = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "ViaEntradaSalida", complementoCartaPorte.ViaEntradaSalidaSpecified)
     complementoCartaPorte.TotalDistRec = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "TotalDistRec", complementoCartaPorte.TotalDistRecSpecified)
@@ -498,7 +498,7 @@ Module CFDI_Complementos
         For j = 1 To complementoCartaPorteCantidad
           pfRet = pfCartaPorte_Mercancias_GuiasIdentificacion(sArchivoIni, i, j, complementoCartaPorteUbicaciones, complementoCartaPorteCategorias, complementoCartaPorteDatos, False)
           If pfRet Then
-            sError = String.Format("Error al cargar las Mercancías Guias de Identificación ({0}-{1}) de la Carta de Porte", i, complementoCartaPorteCantidad)
+            sError = String.Format("Error al cargar las Mercancías Guias de Identificación ({0}-{1}) de la Carta de Porte", i, j)
             Return True
           End If
           Dim complementoCartaPorteMercanciasMercanciaGuiasIdentificacion As New CartaPorte30.CartaPorteMercanciasMercanciaGuiasIdentificacion
@@ -890,7 +890,7 @@ Module CFDI_Complementos
     complementoCartaPorte.Version = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "Version")
 
     complementoCartaPorte.TranspInternac = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "TranspInternac")
-    complementoCartaPorte.EntradaSalidaMerc = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "EntradaSalidaMerc", complementoCartaPorte.ViaEntradaSalidaSpecified)
+    complementoCartaPorte.EntradaSalidaMerc = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "EntradaSalidaMerc")
     complementoCartaPorte.PaisOrigenDestino = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "PaisOrigenDestino", complementoCartaPorte.PaisOrigenDestinoSpecified)
     complementoCartaPorte.ViaEntradaSalida = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "ViaEntradaSalida", complementoCartaPorte.ViaEntradaSalidaSpecified)
     complementoCartaPorte.TotalDistRec = CVTextoCfdiDiccionario(complementoCartaPorteDatos, "TotalDistRec", complementoCartaPorte.TotalDistRecSpecified)
