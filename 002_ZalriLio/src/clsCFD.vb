@@ -79,6 +79,12 @@ Class clsCFD
 
     ' The DownloadFileCompleted event handler.
     Private Shared Sub DownloadFileCallback2(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
-        Console.WriteLine("descarga completa")
+        If e.Cancelled Then
+            Console.WriteLine("descarga cancelada")
+        ElseIf e.Error IsNot Nothing Then
+            Console.WriteLine("Error en la descarga: {0}", e.Error.Message)
+        Else
+            Console.WriteLine("descarga completa")
+        End If
     End Sub
 End Class
