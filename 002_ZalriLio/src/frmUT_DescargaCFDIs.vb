@@ -184,8 +184,10 @@ Public Class frmUT_DescargaCFDIs
             boWB_Captcha = False
 
             If txLog.Width <> 723 Then txLog.Width = 723
-            wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
-            wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+            If wbSAT IsNot Nothing Then
+                wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
+                wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+            End If
 
             subAutenticar()
         Catch ex As Exception
@@ -221,8 +223,10 @@ Public Class frmUT_DescargaCFDIs
         If boWB_Activo Or boWB_Captcha Then
             If txLog.Width <> 723 Then txLog.Width = 723
 
-            wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
-            wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+            If wbSAT IsNot Nothing Then
+                wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
+                wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+            End If
         Else
             txLog.Width = CInt(Panel1.Width - txLog.Left * 2)
         End If
@@ -385,8 +389,8 @@ Public Class frmUT_DescargaCFDIs
             txFinal.Text = pffFecha(fFin, "FSL", True)
         End If
 
-        txInicio.ReadOnly = iCB_Periodo > 12
-        txFinal.ReadOnly = True
+        txInicio.ReadOnly = iCB_Periodo <= 12
+        txFinal.ReadOnly = iCB_Periodo <= 12
         txInicio.BackColor = If(iCB_Periodo <= 12, Color.AliceBlue, Color.White)
         txFinal.BackColor = If(iCB_Periodo <= 12, Color.AliceBlue, Color.White)
     End Sub
@@ -555,7 +559,7 @@ Public Class frmUT_DescargaCFDIs
             wbSAT.Left = cmdDescargar.Left + cmdDescargar.Width + 20
             wbSAT.Top = cmdDescargar.Top
             wbSAT.Width = 930
-            wbSAT.Height = txLog.Top + wbSAT.Height
+            wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
             wbSAT.Visible = True
 
         Else
@@ -593,7 +597,7 @@ Public Class frmUT_DescargaCFDIs
                         Exit Sub
                     End If
                     subMensaje("Validando datos emitidos del día " & pffFecha(fLocal, "FSL", True))
-                    subDescargarRecibidos(iAnyo, fLocal.Month, fLocal.Day)
+                    subDescargarRecibidos(fLocal.Year, fLocal.Month, fLocal.Day)
                 Next
             Else
                 ',Mandar mensaje para descargar los recibidos
@@ -602,7 +606,7 @@ Public Class frmUT_DescargaCFDIs
                 For iPos = 0 To iDia
                     Dim fLocal As DateTime = fInicio.AddDays(iPos)
                     subMensaje("Validando datos recibidos del día " & pffFecha(fLocal, "FSL", True))
-                    subDescargarRecibidos(iAnyo, fLocal.Month, fLocal.Day)
+                    subDescargarRecibidos(fLocal.Year, fLocal.Month, fLocal.Day)
                 Next
             End If
             subCerrarSesion()
@@ -655,10 +659,14 @@ Public Class frmUT_DescargaCFDIs
             If ele IsNot Nothing Then ele.InvokeMember("click")
             Dim boBlucle As Boolean = True
 
-            ' This loop ends only when the year list exists and is not disabled. It has no time
-            ' limit and does not check boCancelar.
+            ' This loop ends when the year list exists and is not disabled, or when boCancelar is
+            ' set.
             While boBlucle
                 Application.DoEvents()
+                If boCancelar Then
+                    subCancelar()
+                    Exit Sub
+                End If
                 Dim Fecha As HtmlElement = wbSAT.Document.GetElementById("DdlAnio")
                 boBlucle = (Fecha Is Nothing) OrElse Fecha.GetAttribute("disabled") = "disabled"
             End While
@@ -767,6 +775,10 @@ Public Class frmUT_DescargaCFDIs
             Dim boBlucle As Boolean = True
             While boBlucle
                 Application.DoEvents()
+                If boCancelar Then
+                    subCancelar()
+                    Exit Sub
+                End If
                 Dim Fecha As HtmlElement = wbSAT.Document.GetElementById("ctl00_MainContent_TxtRfcReceptor")
                 boBlucle = (Fecha Is Nothing) OrElse Fecha.GetAttribute("disabled") = "disabled"
             End While
@@ -819,6 +831,7 @@ Public Class frmUT_DescargaCFDIs
             liPos = 0
             boBlucle = True
             While boBlucle
+                Application.DoEvents()
                 ele = wbSAT.Document.GetElementById("ctl00_MainContent_PnlResultados")
 
                 If ele IsNot Nothing Then
@@ -997,17 +1010,18 @@ Public Class frmUT_DescargaCFDIs
             ' The cookie string for the browser's current URL is sent as the Cookie header on the
             ' file request.
             Dim sCookieString As String = CookieReader.GetCookie(wbSAT.Url.ToString)
-            Dim wc As New WebClient()
+            Using wc As New WebClient()
 
-            ' Existing files are never overwritten or counted. They are still analysed at 1211.
-            If File.Exists(sArchivo) Then
-                subMensaje("El archivo " & sArchivo & " ya existe")
-            Else
-                wc.Headers.Add(HttpRequestHeader.Cookie, sCookieString)
-                wc.DownloadFile(sDireccion, sArchivo)
-                iArchivosDescargados += 1
-                subMensaje("Descargando archivo - " & iArchivosDescargados & " - " & sArchivo)
-            End If
+                ' Existing files are never overwritten or counted. They are still analysed at 1211.
+                If File.Exists(sArchivo) Then
+                    subMensaje("El archivo " & sArchivo & " ya existe")
+                Else
+                    wc.Headers.Add(HttpRequestHeader.Cookie, sCookieString)
+                    wc.DownloadFile(sDireccion, sArchivo)
+                    iArchivosDescargados += 1
+                    subMensaje("Descargando archivo - " & iArchivosDescargados & " - " & sArchivo)
+                End If
+            End Using
 
         Catch ex As Exception
             subMensaje(ex.Message)
@@ -1054,8 +1068,8 @@ Public Class frmUT_DescargaCFDIs
             cbTipoDescarga.Enabled = sTipoDescarga <> "NM"
             cbEjercicio.Enabled = True
             cbPeriodo.Enabled = True
-            txInicio.ReadOnly = iCB_Periodo > 12
-            txFinal.ReadOnly = iCB_Periodo > 12
+            txInicio.ReadOnly = iCB_Periodo <= 12
+            txFinal.ReadOnly = iCB_Periodo <= 12
             txUbicDescarga.ReadOnly = False
             cmdUbicDescarga.Enabled = True
             cmdCancelar.Visible = False

@@ -95,4 +95,19 @@ Public Class DescargaTests
             f.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SoloElRangoDeFechasSeEscribe()
+        Dim f = Abrir(NuevoIni("[ACE]", "Operacion=CFDI-Descarga", "[Datos]", "Ejercicio=2024", "Periodo=13",
+                               "FechaInicio=2024-05-01", "FechaFinal=2024-05-10"))
+        Try
+            Assert.False(Ctl(Of TextBox)(f, "txInicio").ReadOnly)
+            Assert.False(Ctl(Of TextBox)(f, "txFinal").ReadOnly)
+            f.cbPeriodo.SelectedValue = 4
+            Assert.True(Ctl(Of TextBox)(f, "txInicio").ReadOnly)
+            Assert.True(Ctl(Of TextBox)(f, "txFinal").ReadOnly)
+        Finally
+            f.Close()
+        End Try
+    End Sub
 End Class
