@@ -173,8 +173,12 @@ Module modChilkat
                                         ByVal sArchivoCer_PEM As String)
         '
         Dim cert = New Chilkat.Cert
-        cert.LoadFromFile(sArchivoCer)
-        cert.ExportCertPemFile(sArchivoCer_PEM)
+        If (cert.LoadFromFile(sArchivoCer) <> True) Then
+            Throw New Exception(cert.LastErrorText)
+        End If
+        If (cert.ExportCertPemFile(sArchivoCer_PEM) <> True) Then
+            Throw New Exception(cert.LastErrorText)
+        End If
         '
         Dim StringContenidoCer As String = File.ReadAllText(sArchivoCer_PEM)
         ' With the empty default, no operation matches and the PEM is left as exported.
@@ -241,7 +245,9 @@ Module modChilkat
         sPassW = Mid(sPassW, 2, sPassW.Length - 2)
         '
         Dim prvKey As New Chilkat.PrivateKey
-        prvKey.LoadPkcs8EncryptedFile(sPathArchivoKey, sPassW)
+        If (prvKey.LoadPkcs8EncryptedFile(sPathArchivoKey, sPassW) <> True) Then
+            Throw New Exception(prvKey.LastErrorText)
+        End If
         '
         Dim prv As String = prvKey.GetXml()
         '
@@ -275,7 +281,9 @@ Module modChilkat
         sPassW = Mid(sPassW, 2, sPassW.Length - 2)
         '
         Dim prvKey As New Chilkat.PrivateKey
-        prvKey.LoadPkcs8EncryptedFile(sPathArchivoKey, sPassW)
+        If (prvKey.LoadPkcs8EncryptedFile(sPathArchivoKey, sPassW) <> True) Then
+            Throw New Exception(prvKey.LastErrorText)
+        End If
         '
         Dim prv As String = prvKey.GetXml()
         '
