@@ -190,6 +190,7 @@ Module modForcogsa
                      doCFDI.LoadXml(ar.cfdi)
                      swArchXML = New XmlTextWriter(sArchCertificado, Text.Encoding.UTF8)
                      doCFDI.Save(swArchXML)
+                     swArchXML.Close()
                      swArchXML = Nothing
                      ' File.Copy does not overwrite, so it depends on the delete above having
                      ' removed sArchivoXML. The .cfdi file keeps a second copy of the stamped
@@ -412,6 +413,7 @@ Salir:
                      doCFDI.LoadXml(ar.cfdi)
                      swArchXML = New XmlTextWriter(sArchCertificado, Text.Encoding.UTF8)
                      doCFDI.Save(swArchXML)
+                     swArchXML.Close()
                      swArchXML = Nothing
                      File.Copy(sArchCertificado, sArchivoXML)
 
