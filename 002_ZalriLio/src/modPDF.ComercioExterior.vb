@@ -209,6 +209,7 @@ Partial Module modPDF
          'Empezar en la siguiente hoja
          If dUbicY + (dAltoFila * 2.1) > dAltoMax Then
             pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+            dUbicLimY = dUbicY
          End If
 
          dUbicLimX = dIniIzq
@@ -242,6 +243,8 @@ Partial Module modPDF
       If dUbicY + (dAltoFila * 6.2) > dAltoMax Then
          'Empezar en la siguiente hoja
          pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+         dUbicLimY = dUbicY
+         dUbicYIni = dUbicY
       End If
 
       sLeyenda = "Datos del Destinatario"
