@@ -232,6 +232,7 @@ Partial Module modPDF
         'NO, Salta a la siguiente página.
         If dUbicY + (dEspRenglon * 4) > dUlt Then
             pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+            dUbicInfRenglon = dUbicY
         End If
         dPosIzq = dIniIzq
         dUbicY = dUbicInfRenglon
