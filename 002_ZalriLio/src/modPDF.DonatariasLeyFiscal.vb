@@ -201,7 +201,7 @@ Partial Module modPDF
 #Region "Complemento Leyendas Fiscales"
     ''' <summary>
     ''' Prints the fiscal legends section from the "Compl_LeyFiscal" value. The split must give at
-    ''' least 6 items, since items 1 to 5 are all read.
+    ''' least 6 items, since items 1, 3, 4 and 5 are read.
     ''' </summary>
     Private Sub pfPDF_Compl_LeyFiscal(pdfDoc As PdfDocument, ByRef pdfPagina As PdfPage, ByRef gfx As XGraphics, gfxPrev As XGraphics,
                                     ByRef dUbicY As Double, dIniIzq As Double, dAnchoMax As Double, iLetra As Long,
@@ -228,8 +228,8 @@ Partial Module modPDF
         dAltMax *= 0.97
 
         sTitulo = "Datos del Complemento Leyendas Fiscales Versión " & sTemp(1)
-        If sTemp(2) <> "" Then sTitulo &= " Disposición Fiscal: " & sTemp(3)
-        If sTemp(3) <> "" Then sTitulo &= " Norma: " & sTemp(4)
+        If sTemp(3) <> "" Then sTitulo &= " Disposición Fiscal: " & sTemp(3)
+        If sTemp(4) <> "" Then sTitulo &= " Norma: " & sTemp(4)
         iFila = 1
         iFila += 1
         '*** Salto de hoja
