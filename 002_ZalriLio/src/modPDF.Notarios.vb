@@ -92,6 +92,7 @@ Partial Module modPDF
                     dUbicY = dUbicYMax + ((font1.Height * dEspaciado) / 2)
                     If dUbicY + dTamRenglon + ((font1.Height * dEspaciado) / 2) > dUbicFinal Then
                         pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+                        dUbicYMax = dUbicY
                     End If
                 End If
                 Select Case ind1
@@ -135,6 +136,7 @@ Partial Module modPDF
         ' 2.1 rows are reserved for the deed and amounts row.
         If dUbicY + (4.2 / 2) * dTamRenglon > dUbicFinal Then
             pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+            dUbicYMax = dUbicY
         End If
 
         ' Fields 12 to 16 of the property group are repacked behind a placeholder so the loop
@@ -176,6 +178,7 @@ Partial Module modPDF
         ' 5.1 rows are reserved for the seller title and its fields.
         If dUbicY + (10.2 / 2) * dTamRenglon > dUbicFinal Then
             pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+            dUbicYMax = dUbicY
         End If
 
         '*****  Enviar a la PDF el Título de las Secciones  *****
@@ -218,6 +221,10 @@ Partial Module modPDF
             ' CURP and share. UBound must be a multiple of 6; for example 13 elements (UBound 12)
             ' give two records, and a partial trailing record reads past the array end.
             For i = 1 To UBound(aDatosAdd1) Step 6
+                If i > 1 And dUbicY + dTamRenglon + ((font1.Height * dEspaciado) / 2) > dUbicFinal Then
+                    pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+                    dUbicYMax = dUbicY
+                End If
                 dInicio = dIniIzq
                 For i2 = i + 2 To i + 5
                     sTextoPDF = Choose((i2 - i - 1), "Nombre del Enajenante", "RFC", "CURP", "Copropiedad")
@@ -258,6 +265,7 @@ Partial Module modPDF
         dInicio = dIniIzq
         If dUbicY + (10.2 / 2) * dTamRenglon > dUbicFinal Then
             pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+            dUbicYMax = dUbicY
         End If
 
         dInicio = dIniIzq
@@ -293,6 +301,10 @@ Partial Module modPDF
             dTamMiles = dAnchoMax * 0.01
             dFin = (dAnchoMax - (dTamMiles * 3)) / 4
             For i = 1 To UBound(aDatosAdd1) Step 6
+                If i > 1 And dUbicY + dTamRenglon + ((font1.Height * dEspaciado) / 2) > dUbicFinal Then
+                    pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+                    dUbicYMax = dUbicY
+                End If
                 dInicio = dIniIzq
                 For i2 = i + 2 To i + 5
                     sTextoPDF = Choose((i2 - i - 1), "Nombre del Adquiriente", "RFC", "CURP", "Copropiedad")
