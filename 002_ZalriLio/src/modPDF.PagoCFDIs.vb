@@ -195,6 +195,7 @@ Partial Module modPDF
             If dUbicY + (dRenglon * 2) > dYMax Then
                 pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, _
                             iFormato, False, False, sError)
+                dTempY = dUbicY
             End If
 
         Next lPagos
@@ -225,11 +226,11 @@ Partial Module modPDF
         sError = "Error al exportar los datos del complemento de Pagos de CFDI"
         Dim sReg As String
         Dim sReg2 As String
-        Dim aDatos(14) As String
-        Dim aTitulos(14) As String
+        Dim aDatos(15) As String
+        Dim aTitulos(15) As String
         Dim iReg As Integer = 0
         Dim x As Integer = 0
-        Do While x < 14
+        Do While x < 15
             sReg = Choose(x + 1, "Version", "FechaPago", "FormaDePagoP", "MonedaP", "Monto", "NumOperacion", "RfcEmisorCtaOrd", _
                           "NomBancoOrdExt", "CtaOrdenante", "RfcEmisorCtaBen", "CtaBeneficiario", "TipoCadPago", "CertPago", "CadPago", "SelloPago")
             sReg2 = pfwIni_LeerGrupo(sArchivoIni, "CFDI_Pago", sReg, "")
@@ -360,6 +361,10 @@ Partial Module modPDF
             Dim dAlturaPagina As Double = pdfPagina.Height
             Dim dTemp As Double
             Dim dTempY As Double = dUbicY
+            If dUbicY + (dRenglon * 2) > dAlturaPagina * 0.97 Then
+                pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM,
+                    iFormato, False, False, sError)
+            End If
             dLeft = dIniIzq
             ' dLeft is not reset between these header calls, so the four headers sit side by side.
             dTemp = pfPDF_Impresion("Tipo de Impuesto", dLeft, dUbicY, dAnchoCol, dRenglon, 2, 2,
@@ -419,8 +424,17 @@ Partial Module modPDF
                     End If
                 Next
                 dUbicY = dTempY2
+                If dUbicY + (dRenglon * 2) > dAlturaPagina * 0.97 Then
+                    pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM,
+                        iFormato, False, False, sError)
+                    dTempY2 = dUbicY
+                End If
             Next
             dUbicY = dUbicY + (fueTit.Height * dEspaciado * 3.5)
+            If dUbicY + (dRenglon * 4) > dAlturaPagina * 0.97 Then
+                pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM,
+                    iFormato, False, False, sError)
+            End If
 
             'Totales del impuesto
             dAnchoCol = (dAnchoMax * 0.14) * 4 / 3
