@@ -172,9 +172,10 @@ Partial Module modPDF
 
             ' dRes here holds the IVA read from the ini just above when the positive-amortization
             ' block ran. Otherwise it is still aDatAmotrA(10), which is not positive, so this
-            ' section is skipped. When slot 12 is also positive, it prints that value as the
+            ' section is skipped. When slot 12 is also positive, it prints slot 10 as the
             ' amortization, then slot 12 as its IVA, then their sum.
             Dim dTotalD As Double
+            dRes = aDatAmotrA(10)
             sRes = aDatAmotrA(2)
             dIniDer = dIniIzq + dAnchoCampoM
             pfPDF_Impresion(sRes, dIniDer, dUbicY, dAnchoCampo, dAltoEncab, 2, 2, gfx,
@@ -402,7 +403,7 @@ Partial Module modPDF
                                          XBrushes.Black, XBrushes.Black, brushFondo,
                                          True, False, False, 5, False)
 
-                If dLinea < dUbicYRes Then dLinea = dLinea
+                If dLinea < dUbicYRes Then dLinea = dUbicYRes
                 dIniIzq += dFactor
             End If
         Next
@@ -411,7 +412,7 @@ Partial Module modPDF
 
         'Nuevo renglon
 
-        dUbicY = dUbicYRes + (font.Height * dEspaciado * 1.5)
+        dUbicY = dLinea + (font.Height * dEspaciado * 1.5)
 
         'Solo agregamos los conceptos que tengan informacion (distinto de cero en los valores numericos
         'En el caso de los valores opcionales, simplemente la presencia de los mismos)
@@ -441,20 +442,21 @@ Partial Module modPDF
         Dim iExpAdd As Integer 'Linea adicional para expansion de los reglones
         iExpAdd = 0
         dIniIzq = dIniIzqA
+        dLinea = dUbicYRes
 
         For i = 1 To 4
 
-            ' cDv.Remanente is read on every pass, since Choose evaluates all arguments, so it
-            ' must not be Nothing whenever this block runs.
+            ' cDv.Remanente is read on every pass, since Choose evaluates all arguments, so its
+            ' entries are guarded against Nothing.
             dImporte = Choose(i, cDv.DividOUtil.MontISRAcredNal,
                               cDv.DividOUtil.MontDivAcumNal,
                               cDv.DividOUtil.MontDivAcumExt,
-                              cDv.Remanente.ProporcionRem)
+                              If(cDv.Remanente IsNot Nothing, cDv.Remanente.ProporcionRem, 0))
 
             bExiste = Choose(i, cDv.DividOUtil.MontISRAcredNalSpecified,
                              cDv.DividOUtil.MontDivAcumNalSpecified,
                              cDv.DividOUtil.MontDivAcumExtSpecified,
-                             cDv.Remanente.ProporcionRemSpecified)
+                             cDv.Remanente IsNot Nothing AndAlso cDv.Remanente.ProporcionRemSpecified)
 
             'Checamos que exista algun valor distinto de 0 o que simplemente exista el dato
             If dImporte > 0 Or bExiste Then
@@ -466,7 +468,7 @@ Partial Module modPDF
                     ' After three fields the row wraps: x returns to the left margin and y drops
                     ' below the last field. Four entries therefore need at most two rows.
                     dIniIzq = dIniIzqA
-                    dUbicY = dUbicYRes + (font.Height * dEspaciado * 1.5)
+                    dUbicY = dLinea + (font.Height * dEspaciado * 1.5)
                     iExpAdd = 0
                 End If
 
@@ -482,16 +484,16 @@ Partial Module modPDF
                                                      gfxPrev, fontb, font,
                                                      XBrushes.Black, XBrushes.Black, brushFondo,
                                                      True, False, False, 5, False)
-                If dLinea < dUbicYRes Then dLinea = dLinea
+                If dLinea < dUbicYRes Then dLinea = dUbicYRes
                 dIniIzq += dFactor
                 iExpAdd += 1
             End If
 
         Next i
 
-        ' Ends 2 spacings below the last field drawn, which is the company-type field when none of
-        ' the four entries exist.
-        dUbicY = dUbicYRes + (font.Height * dEspaciado * 2)
+        ' Ends 2 spacings below the tallest field of the last row drawn, which is the company-type
+        ' field when none of the four entries exist.
+        dUbicY = dLinea + (font.Height * dEspaciado * 2)
 
 
 
@@ -567,7 +569,7 @@ Partial Module modPDF
         dIniIzq = dIniIzqA
         sRes = "El beneficiario del pago es la misma persona que retiene"
         Dim sDato As String
-        sDato = If(cPe.EsBenefEfectDelCobro = PagosaextranjerosEsBenefEfectDelCobro._1__No, "    Si", "    No")
+        sDato = If(cPe.EsBenefEfectDelCobro = PagosaextranjerosEsBenefEfectDelCobro._1__No, "    No", "    Si")
 
         ' This field spans two columns and the gap between them: 174.6 * 2 + 5.4 = 354.6 for a
         ' width of 540.
@@ -636,12 +638,13 @@ Partial Module modPDF
                                                      "Descripción de la definición de" & vbCrLf & "pago del residente en el extranjero"), sDato, dIniIzq, dUbicY, dAnchoImp, dAltoEncab _
                                            , 2, 2, 2, gfx, gfxPrev, fontb, font, XBrushes.Black, XBrushes.Black, brushFondo, True, False, False, 5, False)
 
-                If dLinea < dUbicYRes Then dLinea = dLinea
+                If dLinea < dUbicYRes Then dLinea = dUbicYRes
                 dIniIzq += dFactor
 
             Next
 
-            ' Starts the next part 1.5 spacings below the last of the three fields.
+            ' Starts the next part 1.5 spacings below the tallest of the three fields.
+            dUbicYRes = dLinea
             dUbicY = dUbicYRes + (font.Height * dEspaciado * 1.5)
 
         End If
@@ -700,24 +703,26 @@ Partial Module modPDF
                                                      "Descripción de la definición de" & vbCrLf & "pago del residente en el extranjero"), sDato, dIniIzq, dUbicY, dAnchoImp, dAltoEncab _
                                            , 2, 2, 2, gfx, gfxPrev, fontb, font, XBrushes.Black, XBrushes.Black, brushFondo, True, False, False, 5, False)
 
-                If dLinea < dUbicYRes Then dLinea = dLinea
+                If dLinea < dUbicYRes Then dLinea = dUbicYRes
                 dIniIzq += dFactor
 
                 ' After the third field the row wraps with no extra gap: y moves to the bottom of
-                ' that field and x back to the left, so fields 4 and 5 form a second row.
+                ' the tallest field and x back to the left, so fields 4 and 5 form a second row.
                 If i = 3 Then
-                    dUbicY = dUbicYRes
+                    dUbicY = dLinea
                     dIniIzq = dIniIzqA
                 End If
 
             Next
 
+            dUbicYRes = dLinea
             dUbicY = dUbicYRes + (font.Height * dEspaciado * 1.5)
 
         End If
 
         ' This replaces the position set inside either section. dUbicYRes is the bottom of the
-        ' last field drawn, which is the first-line field when neither section exists.
+        ' tallest field of the last row drawn, which is the first-line field when neither section
+        ' exists.
         dUbicY = dUbicYRes + (font.Height * dEspaciado * 2)
 
 
