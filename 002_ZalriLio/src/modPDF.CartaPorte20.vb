@@ -37,7 +37,7 @@ Partial Module modPDF
         ' break before. A page 842 points high gives a limit of about 816.7.
         dLimitY = dLimitY * 0.97
 
-        ' Valores(0) also serves as the heading text and as the raw flag read from the ini file.
+        ' Valores(0) also serves as the raw flag read from the ini file.
         ' Each loader call refills both arrays before they are printed, so the order
         ' load-then-print must be kept.
         Dim Valores(0) As String
@@ -182,8 +182,7 @@ Partial Module modPDF
             End If
 
             dUbicX = dIniIzq
-            Valores(0) = "Carta de Porte Autotransporte"
-            dHigh = pfPDF_Impresion(Valores(0), dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dHigh = pfPDF_Impresion("Carta de Porte Autotransporte", dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
             dUbicY = dHigh
 
             pfPDF_ImprimirValores(Valores_Id, Valores, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoCampos, dEspacio, dAltoRenglon, dLimitY)
@@ -218,8 +217,7 @@ Partial Module modPDF
             End If
 
             dUbicX = dIniIzq
-            Valores(0) = "Carta de Porte Transporte Marítimo"
-            dHigh = pfPDF_Impresion(Valores(0), dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dHigh = pfPDF_Impresion("Carta de Porte Transporte Marítimo", dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
             dUbicY = dHigh
 
             pfPDF_ImprimirValores(Valores_Id, Valores, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoCampos, dEspacio, dAltoRenglon, dLimitY)
@@ -254,8 +252,7 @@ Partial Module modPDF
             End If
 
             dUbicX = dIniIzq
-            Valores(0) = "Carta de Porte Transporte Ferroviario"
-            dHigh = pfPDF_Impresion(Valores(0), dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dHigh = pfPDF_Impresion("Carta de Porte Transporte Ferroviario", dUbicX, dUbicY, dAnchoMax, dAltoRenglon, 2, 2, gfx, gfxPrev, fontNB, XBrushes.Black, brushFondo, True, False, 1, False, 1)
             dUbicY = dHigh
 
             pfPDF_ImprimirValores(Valores_Id, Valores, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoCampos, dEspacio, dAltoRenglon, dLimitY)

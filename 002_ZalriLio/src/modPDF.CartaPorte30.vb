@@ -190,10 +190,9 @@ Partial Module modPDF
 
             dIniLinX = dIniIzq
 
-            ' sTitulos(0) is reused for the flag, the loaded titles and the heading text. Its
-            ' content depends on which step ran last.
-            sTitulos(0) = "Carta de Porte Autotransporte"
-            dUbicY = pfPDF_Impresion(sTitulos(0), dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            ' sTitulos(0) is reused for the flag and the loaded titles. Its content depends on
+            ' which step ran last.
+            dUbicY = pfPDF_Impresion("Carta de Porte Autotransporte", dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
             pfPDF_ImprimirValores(sValores, sTitulos, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dForX, dAltoLinea, dForYComent, dAltoMaxReng)
 
@@ -238,8 +237,7 @@ Partial Module modPDF
 
             dIniLinX = dIniIzq
 
-            sTitulos(0) = "Carta de Porte Transporte Marítimo"
-            dUbicY = pfPDF_Impresion(sTitulos(0), dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dUbicY = pfPDF_Impresion("Carta de Porte Transporte Marítimo", dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
             pfPDF_ImprimirValores(sValores, sTitulos, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dForX, dAltoLinea, dForYComent, dAltoMaxReng)
 
@@ -289,8 +287,7 @@ Partial Module modPDF
 
             dIniLinX = dIniIzq
 
-            sTitulos(0) = "Carta de Porte Transporte Ferroviario"
-            dUbicY = pfPDF_Impresion(sTitulos(0), dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dUbicY = pfPDF_Impresion("Carta de Porte Transporte Ferroviario", dIniLinX, dUbicY, dAnchoMax, dForYComent, 2, 2, gfx, gfxPrev, ffLetraBold, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
             pfPDF_ImprimirValores(sValores, sTitulos, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dForX, dAltoLinea, dForYComent, dAltoMaxReng)
 

@@ -88,10 +88,8 @@ Partial Module modPDF
 
             dUbicY = pfPDF_Impresion(xCampo(0), dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
-            ' The arrays are sized from dicDets.Count as it stands after the general data load,
-            ' and each regime fills slot iC - 1. The number of regimes must not exceed that count,
-            ' or the assignment throws.
-            Dim xCampos2(dicDets.Count - 1), xValores2(dicDets.Count - 1) As String
+            ' The arrays are sized from the number of regimes, and each regime fills slot iC - 1.
+            Dim xCampos2(iNumRegimen - 1), xValores2(iNumRegimen - 1) As String
 
             For iC As Integer = 1 To iNumRegimen
                 If pfCartaPorte_RegimenAduanero(sArchivoIni, iC, xCampo, xValor, dicDets, True) Then
@@ -218,8 +216,7 @@ Partial Module modPDF
             End If
 
             dIniTit = dIniIzq
-            xCampo(0) = "Carta de Porte Autotransporte"
-            dUbicY = pfPDF_Impresion(xCampo(0), dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dUbicY = pfPDF_Impresion("Carta de Porte Autotransporte", dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
             Call pfPDF_ImprimirValores(xValor, xCampo, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoMaxT, dAncho1, xAltoV, dAltoCampos2)
 
@@ -257,8 +254,7 @@ Partial Module modPDF
             End If
 
             dIniTit = dIniIzq
-            xCampo(0) = "Carta de Porte Transporte Marítimo"
-            dUbicY = pfPDF_Impresion(xCampo(0), dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dUbicY = pfPDF_Impresion("Carta de Porte Transporte Marítimo", dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
             Call pfPDF_ImprimirValores(xValor, xCampo, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoMaxT, dAncho1, xAltoV, dAltoCampos2)
 
@@ -298,8 +294,7 @@ Partial Module modPDF
             End If
 
             dIniTit = dIniIzq
-            xCampo(0) = "Carta de Porte Transporte Ferroviario"
-            dUbicY = pfPDF_Impresion(xCampo(0), dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dUbicY = pfPDF_Impresion("Carta de Porte Transporte Ferroviario", dIniTit, dUbicY, dAnchoMax, xAltoV, 2, 2, gfx, gfxPrev, ftTitN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
 
 
             Call pfPDF_ImprimirValores(xValor, xCampo, pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, brushFondo, iFormato, sError, dAnchoMaxT, dAncho1, xAltoV, dAltoCampos2)
