@@ -439,7 +439,7 @@ Partial Module modPDF
         DExportFld = pfwIni_Leer(sArchivoIni, Emi_Rec, "total", "")
         iPosPunto = InStr(DExportFld, ".", CompareMethod.Text)
         If iPosPunto > 0 Then
-            iNumDec = CInt(DExportFld.Length - iPosPunto - 1)
+            iNumDec = CInt(DExportFld.Length - iPosPunto)
             If iNumDec < 2 Then
                 iNumDec = 2
             ElseIf iNumDec > 8 Then
