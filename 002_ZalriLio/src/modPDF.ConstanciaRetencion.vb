@@ -50,12 +50,18 @@ Partial Module modPDF
         ' The old file must be gone before saving. A failed delete gets one retry after the user
         ' answers Yes; if it still exists, the function stops without drawing.
         If System.IO.File.Exists(sArchivo) Then
-            System.IO.File.Delete(sArchivo)
+            Try
+                System.IO.File.Delete(sArchivo)
+            Catch exDel As System.IO.IOException
+            End Try
         End If
 
         If System.IO.File.Exists(sArchivo) Then
             If MsgBox("El archivo de " & IIf(boPrevisualizar, "previsualización", slNombre) & " ya existe y no ha sido posible eliminarlo, es probable que se encuentre abierto, ¿ Desea reinitentar la eliminación del archivo ?", MsgBoxStyle.Critical Or MsgBoxStyle.YesNo, "Exportación a PDF") = MsgBoxResult.Yes Then
-                System.IO.File.Delete(sArchivo)
+                Try
+                    System.IO.File.Delete(sArchivo)
+                Catch exDel2 As System.IO.IOException
+                End Try
             End If
         End If
 
@@ -109,8 +115,9 @@ Partial Module modPDF
         ' pt wide), the margin is 15.3 pt and the usable width is 581.4 pt.
         dAnchoPag = dAnchoPag * 0.95
 
-        Dim lnAux As Long = pfwIni_Leer(sArchivoIni, "PDF", "Formato", "")
-        ' Formato is limited to 0 or 1; any other number becomes 1.
+        Dim sFormato As String = pfwIni_Leer(sArchivoIni, "PDF", "Formato", "")
+        ' Formato is limited to 0 or 1; any other number, or none, becomes 1.
+        Dim lnAux As Long = If(IsNumeric(sFormato), CLng(sFormato), 1)
         If lnAux < 0 Or lnAux > 1 Then
             lnAux = 1
         End If
@@ -226,7 +233,7 @@ Partial Module modPDF
         sFolio = "Folio de Control Interno"
         sFecha = sTDoc
         sReceptor = pfwIni_Leer(sArchivoIni, "DatosConstanciaRetenciones", "FolioInt", "")
-        sFecha &= "  " & Format(CLng(sReceptor), "000")
+        If IsNumeric(sReceptor) Then sFecha &= "  " & Format(CLng(sReceptor), "000")
         rect = New XRect(dLeft, dTop, dAncho2, dAlto)
         gfx.DrawRectangle(gBrush, rect)
         gfx.DrawString(sFolio, fontn, XBrushes.Black, rect, XStringFormats.Center)

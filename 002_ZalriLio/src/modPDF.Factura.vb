@@ -129,12 +129,12 @@ Partial Module modPDF
         If TituloDoc = "" Then TituloDoc = "Factura"
         s = TituloDoc + " No. " + sFolio_Fact
 
-        s = telviRex_Comun.pfwIni_Leer(sArchivoIni, "ACE", "VersionCFDI", "")
+        s_40 = telviRex_Comun.pfwIni_Leer(sArchivoIni, "ACE", "VersionCFDI", "")
         ' boCFDI33 is true for both 3.3 and 4.0, so every branch on boCFDI33 also runs for
         ' 4.0. Only boCFDI40 tells the two apart, and boCFDI40 true always implies boCFDI33
         ' true.
-        boCFDI33 = s = "3.3" Or s = "4.0"
-        boCFDI40 = s = "4.0"
+        boCFDI33 = s_40 = "3.3" Or s_40 = "4.0"
+        boCFDI40 = s_40 = "4.0"
 
         '> Asignación del título del documento
         documento.Info.Title = s
@@ -149,14 +149,20 @@ Partial Module modPDF
         End If
 
         If IO.File.Exists(sArchivoPDF) Then
-            IO.File.Delete(sArchivoPDF)
+            Try
+                IO.File.Delete(sArchivoPDF)
+            Catch exDel As IO.IOException
+            End Try
         End If
 
         ' A file that could not be deleted gets one more attempt, but only if the user answers
         ' Yes.
         If File.Exists(sArchivoPDF) Then
             If MsgBox("El archivo de " & If(bCFDI_Prevision, "previsualización", s) & " ya existe y no ha sido posible eliminarlo, es probable que se encuentre abierto, ¿ Desea reintentar la eliminación del archivo ?", vbCritical + vbYesNo, "Exportación a PDF") = vbYes Then
-                File.Delete(sArchivoPDF)
+                Try
+                    File.Delete(sArchivoPDF)
+                Catch exDel2 As IO.IOException
+                End Try
             End If
         End If
 
@@ -228,7 +234,9 @@ Partial Module modPDF
         ' The usable width leaves one margin on each side: 612 × 0.95 = 581.4 pt.
         ancho = ancho * 0.95
 
-        lFormato = CLng(pfwIni_Leer(sArchivoIni, "PDF", "Formato", ""))
+        s = pfwIni_Leer(sArchivoIni, "PDF", "Formato", "")
+        If s = "" Or Not IsNumeric(s) Then s = "50"
+        lFormato = CLng(s)
 
         ' Any format outside 50–62 falls back to 50.
         If lFormato < 50 Or lFormato > 62 Then lFormato = 50
@@ -510,9 +518,9 @@ Partial Module modPDF
                 s = "Folio de Control Interno"
                 sSerie_Fact = (pfwIni_Leer(sArchivoIni, "Comprobante", "Serie", ""))
                 sFolio_Fact = (pfwIni_Leer(sArchivoIni, "Comprobante", "Folio", ""))
-                ' The Comprobante folio goes straight into CLng, so it must be numeric. Unlike
-                ' the EMISOR folio read at the start, it gets no default of 1.
-                s_40 = TituloDoc + "  " + If(sSerie_Fact <> "", sSerie_Fact & "-", "") + Format(CLng(sFolio_Fact), "000")
+                ' A numeric Comprobante folio is padded to three digits; any other value is
+                ' printed as it is. Unlike the EMISOR folio read at the start, it gets no default of 1.
+                s_40 = TituloDoc + "  " + If(sSerie_Fact <> "", sSerie_Fact & "-", "") + If(IsNumeric(sFolio_Fact), Format(CLng(sFolio_Fact), "000"), sFolio_Fact)
                 ya = pfPDF_Impresion_CamposAbajo(s, s_40, xa, y, xt, alto, 2, 2, 2, xgrafico, xgraficoCopia, oFuenteFecha, fuente, XBrushes.Black, XBrushes.Black, bColor, True, False, False, 1, boPA_CFDI)
 
                 If ya > y Then y = ya
@@ -636,6 +644,7 @@ Partial Module modPDF
                     s_40 = TituloDoc
                     sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                     sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
+                    If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
                     s_40 = s_40 + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(CLng(sFolio_Fact), "000")
                     ya = pfPDF_Impresion_CamposAbajo(s, s_40, xa, y, anchoDatos, alto,
                                                         2, 2, 2,
@@ -838,6 +847,7 @@ Partial Module modPDF
                         ' This uses the same x as the middle column computed for 3.3, so the
                         ' 4.0 payment conditions appear in that column at the height of the
                         ' currency row.
+                        xt = (ancho * 7.5 / 30)
                         xa = pagina.Width.Point - anchoCampo - anchoDatos - xt - ((ancho * 0.25) / 30)
 
                         s = "Condiciones de Pago"
@@ -877,6 +887,7 @@ Partial Module modPDF
                 s = TituloDoc
                 sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                 sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
+                If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
                 s_40 = IIf(sSerie_Fact <> "", sSerie_Fact & "-", "") & Format(CLng(sFolio_Fact), "000")
                 rectangulo = New XRect(xa, y, anchoDatos, alto)
                 xgrafico.DrawRectangle(bColor, rectangulo)
@@ -915,7 +926,7 @@ Partial Module modPDF
                     s = "Aprobación"
                     sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "noAprobacion", ""))
                     sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "anoAprobacion", ""))
-                    s_40 = "Año: " + sSerie_Fact + "  Número: " + sFolio_Fact
+                    s_40 = "Año: " + sFolio_Fact + "  Número: " + sSerie_Fact
                     rectangulo = New XRect(xa, y, anchoDatos, alto)
                     xgrafico.DrawRectangle(bColor, rectangulo)
                     xgrafico.DrawString(s, oFuenteFecha, XBrushes.Black, rectangulo, XStringFormats.Center)
@@ -1106,6 +1117,7 @@ Partial Module modPDF
                         xa = anchoCampo
                         sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                         sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
+                        If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
                         s = TituloDoc + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(CLng(sFolio_Fact), "000")
                         pfPDF_Impresion_CamposDer("Folio de Control Interno:", s, xa, ya, (x / 2), alto,
                                                 2, 1, 2,
@@ -1469,6 +1481,7 @@ Partial Module modPDF
                 s = "Datos del Receptor :"
             End If
 
+            rectangulo = New XRect(anchoCampo, y, x, alto)
             xgrafico.DrawString(s, oFuenteFecha, XBrushes.Black, rectangulo, XStringFormats.TopLeft)
             rectangulo = New XRect(anchoCampo + x, y, x, alto)
             xgrafico.DrawString(s, oFuenteFecha, XBrushes.Black, rectangulo, XStringFormats.TopLeft)
