@@ -482,7 +482,7 @@ Partial Module modPDF
 
             ' With "TR" at 76-77 and boSubTotEsp, FLETE and each concept line are printed above
             ' the subtotal. Concept i reads its label at 4 + 9i and its amount at 6 + 9i.
-            iTotCptos = Fix(UBound(aConceptos) / 8)
+            iTotCptos = Fix(UBound(aConceptos) / 9)
             For iFila = 0 To iTotCptos - 1
                 ' An aDatosAdd2 entry of -1 at 4 + 4i hides the concept.
                 If aDatosAdd2(4 + (iFila * 4)) <> -1 Then
@@ -973,7 +973,7 @@ Partial Module modPDF
                 sDato1 = pfwIni_Leer(sArchivoIni, "IMP_LOCALES", "Tasa" & Format(iTraslados, "0"), "") & " %"
                 aImpLoc(iTraslados) = sCampo & "||" & sDato1
 
-                sCampo = sCampo & " " & sDato
+                sCampo = sCampo & " " & sDato1
 
                 dImpLoc = CDbl(sDato)
                 aImpLoc(iTraslados) = aImpLoc(iTraslados) & "||" & pffNum(dImpLoc, sMilesF & "2", 0)
@@ -1401,8 +1401,8 @@ Partial Module modPDF
             ' Boxes and gaps share the full width in a 9:1 ratio. Width is 9n + (n - 1) = 10n - 1
             ' parts for n groups. With two groups and dAnchoMax 570, each part is 30, so a box is
             ' 270 and the gap is 30.
-            dWidthMax = dAnchoMax * 9 / ((iIndice * 10) - 1)
-            dDivs = dAnchoMax / ((iIndice * 10) - 1)
+            dWidthMax = dAnchoMax * 9 / ((Math.Max(iIndice, 1) * 10) - 1)
+            dDivs = dAnchoMax / ((Math.Max(iIndice, 1) * 10) - 1)
 
             '-- Empieza proceso de firmas
             For igj = 0 To 3
