@@ -298,7 +298,7 @@ Partial Module modPDF
 
         dTextY1 = tfPrev.DrawString(sCampo, font1, XBrushes.White, gRect)
 
-        dTextY2 = tfPrev.DrawString(sCampo, font1, XBrushes.White, gRect)
+        dTextY2 = tfPrev.DrawString(sCampo2, font2, XBrushes.White, New XRect(dUbicX + dAnchoIzq, dUbicY, IIf(boImpresion95p = True, dAnchoImp2, dAnchoDer), dAlto * iRenglonesMax))
         If dTextY2 > dTextY1 Then
             dTextY1 = dTextY2
         End If
