@@ -273,7 +273,7 @@ Partial Module modPDF
             ' The counter goes up after the name is built, so the returned name holds the value
             ' before the increment.
             iA += 1
-        Loop While File.Exists(sArchivoPFD) = True Or iA > 1000
+        Loop While File.Exists(sArchivoPFD) = True And iA <= 1000
 
         Return sArchivoPFD
 
