@@ -76,14 +76,14 @@ Partial Module modPDF
                 sLogo2 = ""
             End If
             Dim sLogo2T As String = pfwIni_Leer(sArchivoIni, "PDF", "Logo2T", "")
-            Dim dLogo2 As Double = 0
+            Dim dLogo2 As Double = dAnchoMax1 / dAnchoMax
             ' The second-logo fraction is clamped to 0.1–0.35. When Logo2T is missing or not
-            ' numeric, dLogo2 stays 0.
+            ' numeric, dLogo2 starts from the first logo's column fraction.
             If sLogo2T <> "" And IsNumeric(sLogo2T) Then
                 dLogo2 = CDbl(sLogo2T)
-                If dLogo2 < 0.1 Then dLogo2 = 0.1
-                If dLogo2 > 0.35 Then dLogo2 = 0.35
             End If
+            If dLogo2 < 0.1 Then dLogo2 = 0.1
+            If dLogo2 > 0.35 Then dLogo2 = 0.35
 
             ' With two logos, the text is centred between two equal logo columns. For example, 560
             ' * 0.2 = 112 per logo, so the text starts 112 pt in and is 336 pt wide.
@@ -256,15 +256,15 @@ Partial Module modPDF
             Dim fFont1 As XFont
 
             ' This block reuses the current dAlturaR. The folio is padded to three digits, so
-            ' series "A" with folio 7 gives "A-007". An empty or non-numeric folio makes CLng
-            ' throw.
+            ' series "A" with folio 7 gives "A-007". An empty or non-numeric folio is printed
+            ' as it is.
             If boPA_CFDI Then
                 fFont1 = New XFont("Arial", iLetra + 1, XFontStyle.Bold)
                 sLogo = pfwIni_Leer(sArchivoIni, "ACE", "TipoDocTxt", "")
                 sAux1 = pfwIni_Leer(sArchivoIni, "Comprobante", "Serie", "")
                 sLogo = sLogo & "  " & IIf(sAux1 <> "", sAux1 & "-", "")
                 sAux1 = pfwIni_Leer(sArchivoIni, "Comprobante", "Folio", "")
-                sDes = sLogo & Format(CLng(sAux1), "000")
+                sDes = sLogo & If(IsNumeric(sAux1), Format(CLng(sAux1), "000"), sAux1)
                 rFormato = New XRect(dIniIzq1, dUbicY, dAnchoMax1, dAlturaR)
                 formato.Alignment = XParagraphAlignment.Center
                 dTexto = formato.DrawString(sDes, fFont1, XBrushes.Black, rFormato)
@@ -404,11 +404,11 @@ Partial Module modPDF
                 dPuntoAlto = dAltoMax
                 dPuntoAncho *= dEscala
             End If
-            ' If neither limit is touched within 1 pt, the logo is scaled so that it fills the
-            ' band height. For example, a 50×20 logo in a 100×60 box becomes 150×60. The result
-            ' can exceed dAnchoLogo, because only dAnchoMax caps it.
+            ' If neither limit is touched within 1 pt, the logo is scaled until it reaches the
+            ' band height or the column width. For example, a 50×20 logo in a 100×60 box
+            ' becomes 100×40.
             If Math.Abs(dPuntoAlto - dAltoMax) > 1 AndAlso Math.Abs(dPuntoAncho - dAnchoLogo) > 1 Then
-                dEscala = (dUbicY_Maxima - dUbicY_Inicial) / dPuntoAlto
+                dEscala = Math.Min((dUbicY_Maxima - dUbicY_Inicial) / dPuntoAlto, dAnchoLogo / dPuntoAncho)
                 dPuntoAlto *= dEscala
                 dPuntoAncho *= dEscala
             End If
