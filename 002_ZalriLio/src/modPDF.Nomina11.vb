@@ -249,7 +249,7 @@ Partial Module modPDF
                 ' With three columns, 3 widths plus 2 gaps of 1% equal dAnchoMax exactly.
                 dAncho = (dAnchoMax - (dAnchoCol * 2)) / 3
             Else
-                dAncho = (dAnchoMax - (dAnchoCol * 2)) / 4
+                dAncho = (dAnchoMax - (dAnchoCol * 3)) / 4
             End If
             
             iCol = 0
@@ -298,7 +298,7 @@ Partial Module modPDF
                 If Mid(sDatos(L), 1, Len("Tipo de Régimen")) = "Tipo de Régimen" And boCR = True Then
                     tf.Alignment = XParagraphAlignment.Left
                     ' The long regime description is drawn left-aligned in a smaller font.
-                    dAltoReal = tf.DrawString(sDatos(L + 1), New XFont("Arial", font.Height - 1, XFontStyle.Regular), XBrushes.Black, rect)
+                    dAltoReal = tf.DrawString(sDatos(L + 1), New XFont("Arial", font.Size - 1, XFontStyle.Regular), XBrushes.Black, rect)
                 Else
                     tf.Alignment = XParagraphAlignment.Center
                     dAltoReal = tf.DrawString(sDatos(L + 1), font, XBrushes.Black, rect)
@@ -650,7 +650,7 @@ Partial Module modPDF
                 
                 For L = 1 To 3
                     
-                    sLey = Choose(L, sInfo(iCol), sInfo(iCol + 1), "-")
+                    sLey = Choose(L, sInfo(iCol), sInfo(iCol + 1), sInfo(iCol + 2))
                     
                     rect = New XRect(dXReal, dUbicY, dAncho, dAlto)
                     tf.Alignment = XParagraphAlignment.Center

@@ -592,7 +592,7 @@ Partial Module modPDF
 			If iNumDG > 0 Then
 
 				dEspaciadoLabel = dAnchoMax * 0.01
-				dAx = (dAnchoMax - (dEspaciadoLabel * 2)) / 4
+				dAx = (dAnchoMax - (dEspaciadoLabel * 3)) / 4
 
 				sValor = "Nómina SubContratación"
 				If (dUbicY + (dYRec * 3)) > dPieY Then
@@ -649,7 +649,7 @@ Partial Module modPDF
 				' Rows here follow the smaller x10Normal font instead of font.
 				dYRec = x10Normal.Height * (1 + (dEspaciado / 2))
 				dEspaciadoLabel = dAnchoMax * 0.01
-				dAx = (dAnchoMax - (dEspaciadoLabel * 2)) / 4
+				dAx = (dAnchoMax - (dEspaciadoLabel * 3)) / 4
 
 				ReDim aDG(22)
 				iNumDG = 0
@@ -1290,7 +1290,7 @@ Partial Module modPDF
 			If InStr(sDatosExtras, "HorasExtra", CompareMethod.Text) > 0 Then
 
 				dEspaciadoLabel = dAnchoMax * 0.01
-				dAx = (dAnchoMax - (dEspaciadoLabel * 2)) / 4
+				dAx = (dAnchoMax - (dEspaciadoLabel * 3)) / 4
 
 				Dim boEncabezado As Boolean = False
 
@@ -1391,7 +1391,7 @@ Partial Module modPDF
 			If InStr(sDatosExtras, "AccionesOTitulos", CompareMethod.Text) > 0 Then
 
 				dEspaciadoLabel = dAnchoMax * 0.01
-				dAx = (dAnchoMax - (dEspaciadoLabel * 2)) / 4
+				dAx = (dAnchoMax - (dEspaciadoLabel * 3)) / 4
 
 				For iC As Int32 = 0 To aDE.Length - 1
 
@@ -1474,7 +1474,7 @@ Partial Module modPDF
 			If iNumDG > 0 Then
 
 				dEspaciadoLabel = dAnchoMax * 0.01
-				dAx = (dAnchoMax - (dEspaciadoLabel * 2)) / 4
+				dAx = (dAnchoMax - (dEspaciadoLabel * 3)) / 4
 
 				sValor = "Nómina Jubilación - Pensión Retiro"
 				If (dUbicY + (dYRec * 3)) > dPieY Then
