@@ -340,6 +340,7 @@ Partial Module modPDF
                 If dUbicY + (dAlto * 4) > dAltoCaja Then
                     pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
                     tf = New XTextFormatter(gfx)
+                    dDebe = dUbicY
                 End If
                 
                 dXReal = dIniIzq
@@ -377,6 +378,7 @@ Partial Module modPDF
                     If dUbicY + (dAlto * 1.1) > dAltoCaja Then
                         pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
                         tf = New XTextFormatter(gfx)
+                        dDebe = dUbicY
                     End If
                     
                     dXReal = dIniIzq
@@ -517,6 +519,12 @@ Partial Module modPDF
                 iDato = iCol + 1
                 
                 For L = iDato To (iCol + (iNum * 5)) Step 5
+                    
+                    If dUbicY + (dAlto * 1.1) > dAltoCaja Then
+                        pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+                        tf = New XTextFormatter(gfx)
+                        dTotalGen = dUbicY
+                    End If
                     
                     dXReal = dIniIzq + (dAnchoMax / 2) + (dAnchoMax * 0.005)
                     

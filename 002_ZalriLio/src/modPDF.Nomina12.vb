@@ -29,8 +29,8 @@ Partial Module modPDF
 		sValor = pfwIni_LeerGrupo(sArchivoIni, "Nomina_12", "NM1_Nomina", "")
 		Dim aValores() As String = Split(sValor, "||", -1, CompareMethod.Text)
 
-		' Declared outside the movement loop. Once the first ISR deduction row is reached it stays
-		' True for every later movement.
+		' Declared outside the movement loop. It is reset for each movement and, once the first
+		' ISR deduction row is reached, stays True for the rest of that movement.
 		Dim boNoIncapacidades As Boolean = False
 
 		Dim sTituloNomina As String = "Datos del Complemento de Nóminas Versión " & aValores(0)
@@ -562,7 +562,7 @@ Partial Module modPDF
 
 			sValor = pfwIni_LeerGrupo(sArchivoIni, "Nomina_12", "NM" & Format([iN], "0") & "_SubContratacion", "")
 			aValores = Split(sValor, "||", -1, CompareMethod.Text)
-			ReDim aDG(3)
+			ReDim aDG(aValores.Length * 2)
 			iNumDG = 0
 
 			' Fields alternate: even indexes are RfcLabora and odd ones are PorcentajeTiempo.
@@ -773,6 +773,7 @@ Partial Module modPDF
 					If dUbicY + (dYRec * 1.1) > dPieY Then
 						pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
 						tf = New XTextFormatter(gfx)
+						dYRha = dUbicY
 					End If
 
 					dUx = dIniIzq
@@ -906,7 +907,14 @@ Partial Module modPDF
 				' Deduction record: fields 0 and 1 are the totals of other deductions and of taxes
 				' withheld. From index 3, each deduction takes four fields: type, key, concept,
 				' amount. With two deductions the array has 11 entries and iC takes 3 and 7.
+				boNoIncapacidades = False
 				For iC As Int32 = 3 To aValores.Length - 1 Step 4
+
+					If dUbicY + (dYRec * 1.1) > dPieY Then
+						pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
+						tf = New XTextFormatter(gfx)
+						dYRhd = dUbicY
+					End If
 
 					If aValores(iC + 2) = "ISR" Then
 
@@ -950,16 +958,15 @@ Partial Module modPDF
 							Dim pen As New XPen(XColors.Black, 0.5)
 							gfx.DrawLine(pen, New XPoint(dUx, dUy), New XPoint(dUx + dAx + (dAnChdColumnaN(4) * 0.3) + (dAnChdColumnaN(5) * 0.3), dUbicY))
 
-							dUy = (dEspaciado * 1.1)
+							dUy = dUbicY + (font.Height * (dEspaciado * 1.1))
 
 							If dUy > dUbicY Then dUbicY = dUy
 
 						End If
 
 						' This flag is set after the first ISR deduction whether or not a
-						' breakdown was drawn. It is declared before the movement loop and never
-						' reset, so the ISR breakdown appears above at most one ISR row in the
-						' whole document.
+						' breakdown was drawn. It is reset before each movement's deductions, so
+						' the ISR breakdown appears above at most one ISR row per movement.
 						boNoIncapacidades = True
 					End If
 
@@ -1160,7 +1167,7 @@ Partial Module modPDF
 							Dim pen As New XPen(XColors.Black, 0.5)
 							gfx.DrawLine(pen, New XPoint(dUx, dUy), New XPoint(dUx + dAx + (dAnChdColumnaN(4) * 0.9), dUy))
 
-							dUy = (dEspaciado * 1.1)
+							dUy = dUbicY + (font.Height * (dEspaciado * 1.1))
 
 							If dUy > dUbicY Then dUbicY = dUy
 
