@@ -388,7 +388,7 @@ Partial Module modPDF
             End If
 
             sTextoHead = "Cadena Original"
-            sTxt = telviRex_Comun.pfwIni_Leer(modCFD.sArchivoIni, "CFDI", "CadenaOriginal", "")
+            sTxt = telviRex_Comun.pfwIni_LeerGrupo(modCFD.sArchivoIni, "CFDI", "CadenaOriginal", "")
             dUbicIzq = dIniIzq + dAnchoLogo + dSeparacion
             dTmp = pfPDF_Impresion_CamposAbajo(sTextoHead, sTxt, dUbicIzq, dYMostrar, dAnchoTexto, dAltoTexto, 2, 1, 2, gfx, gfxPrev, fuImpresionN, fuImpresion, XBrushes.Black, XBrushes.Black, brushFondo, True, False, False, 20, False)
             If dTmp > dYMostrar Then
@@ -455,7 +455,7 @@ Partial Module modPDF
 
             sTxt = "La reproducción apócrifa de este comprobante constituye un delito en los términos de las disposiciones fiscales"
             dUbicIzq = dIniIzq + dAnchoLogo + dSeparacion
-            ' The legend and the validity text both start at dUbicYEnca, the top of the block.
+            ' The legend starts at dUbicYEnca, the top of the block.
             dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicYEnca, dAnchoTexto, dAltoTexto, 2, 2, gfx, gfxPrev, fuImpresionN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
             If dTmp > dYMostrar Then
                 dYMostrar = dTmp + (fuImpresion.Height * dMulLetra)
@@ -472,7 +472,7 @@ Partial Module modPDF
             Dim fFechaVig As Date = telviRex_Comun.CVFechaT(sTxt)
             sTxt = "Este comprobante tendrá una vigencia de dos años contados a partir de la fecha aprobación de la asignación de folios, la cual es: " + telviRex_Comun.pffFecha(fFechaVig, "FSL", True)
             dUbicIzq = dIniIzq + dAnchoLogo + dSeparacion
-            dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicYEnca, dAnchoTexto, dAltoTexto, 2, 2, gfx, gfxPrev, fuImpresionN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
+            dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dYMostrar, dAnchoTexto, dAltoTexto, 2, 2, gfx, gfxPrev, fuImpresionN, XBrushes.Black, brushFondo, True, False, 1, False, 1)
             If dTmp > dYMostrar Then
                 dYMostrar = dTmp + (fuImpresion.Height * dMulLetra)
             End If
@@ -500,7 +500,7 @@ Partial Module modPDF
 
             ' Measuring pass on gfxPrev. Unlike other checks, it compares against the full page
             ' height, not the 97% limit.
-            dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicY, dAnchoLogo, dAltoTexto, 1, 1, gfxPrev, gfxPrev, fuImpresion, XBrushes.White, brushFondo, False, False, 5, False, 1)
+            dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicY, dAnchoMax * 0.98, dAltoTexto, 1, 1, gfxPrev, gfxPrev, fuImpresion, XBrushes.White, brushFondo, False, False, 5, False, 1)
             If dTmp + (dAltoTexto * 3) + (fuImpresion.Height * dMulLetra) > pdfPagina.Height.Point Then
                 pfPDF_Empresa(pdfDoc, pdfPagina, gfx, gfxPrev, dUbicY, dIniIzq, dAnchoMax, iLetra, fFact, sManejoEM, iFormato, False, False, sError)
             End If
@@ -537,8 +537,8 @@ Partial Module modPDF
             ' Drawn last, so the box height (current y minus the box top) is known. Corners have a
             ' 12 pt radius.
             gfx.DrawRoundedRectangle(LapizRec, New XRect(dIniIzq, dUbicYEnca, dAnchoMax, (dUbicY - dUbicYEnca)), New XSize(12, 12))
-            ' The next position is taken from dTmp, the bottom of the last text drawn.
-            dUbicY = dTmp + (fuImpresion.Height * (1 + dMulLetra))
+            ' The next position is taken from the bottom of the box.
+            dUbicY = dUbicY + fuImpresion.Height
 
 
             '
@@ -557,7 +557,7 @@ Partial Module modPDF
                 gfx.DrawLine(LapizRec, New XPoint(dUbicIzq, dTmp), New XPoint(dUbicIzq + (dAnchoMax / 2), dTmp))
                 dUbicIzq = dIniIzq + (0.01 * dAnchoMax)
                 sTxt = "Firma: " + telviRex_Comun.pfwIni_Leer(modCFD.sArchivoIni, "RECEPTOR", "nombre", "")
-                dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicY, dAnchoLogo, dAltoTexto, 2, 2, gfx, gfxPrev, fuImpresion, XBrushes.Black, brushFondo, False, False, 1, False, 1)
+                dTmp = pfPDF_Impresion(sTxt, dUbicIzq, dUbicY, dAnchoMax * 0.98, dAltoTexto, 2, 2, gfx, gfxPrev, fuImpresion, XBrushes.Black, brushFondo, False, False, 1, False, 1)
                 If dTmp > dUbicY Then
                     dUbicY = dTmp + (fuImpresion.Height * dMulLetra)
                 End If
