@@ -128,6 +128,15 @@ Module telviRex_Comun
             ' stops moving.
             If lNum > 100 Then Exit Do
         Loop
+        If lNum = 0 Then
+            WritePrivateProfileString(sProfGrupo, sProfKey, "", sNomArchInicio)
+            lNum = 1
+        End If
+        ' Parts left by an earlier, longer value are removed so the reader stops at this value.
+        Do While lNum <= 100 AndAlso pfwIni_Leer(sNomArchInicio, sProfGrupo, sProfKey & "_" & Format(lNum, "0"), "") <> ""
+            WritePrivateProfileString(sProfGrupo, sProfKey & "_" & Format(lNum, "0"), Nothing, sNomArchInicio)
+            lNum = lNum + 1
+        Loop
         ' With boVeifDatos False the result is always False, so False alone does not mean failure;
         ' pfwIni_Guardar works the same way.
         If boVeifDatos Then
@@ -140,10 +149,10 @@ Module telviRex_Comun
     Public Function pfwIni_LeerGrupo(ByVal sNomArchInicio As String, ByVal sGrupo As String, ByVal sCampo As String, Optional ByVal sDefaultValue As String = "") As String
         Dim sResultado As String = pfwIni_Leer(sNomArchInicio, sGrupo, sCampo, sDefaultValue)
         Dim sParte As String
-        ' Reads _0 to _20 after the base key. An empty _0 is skipped because the writer starts at
+        ' Reads _0 to _100 after the base key. An empty _0 is skipped because the writer starts at
         ' _1, and the first empty part after it ends the join.
-        For iNum As Integer = 0 To 20
-            sParte = pfwIni_Leer(sNomArchInicio, sGrupo, sCampo & "_" & Format(iNum, "0"), sDefaultValue)
+        For iNum As Integer = 0 To 100
+            sParte = pfwIni_Leer(sNomArchInicio, sGrupo, sCampo & "_" & Format(iNum, "0"), "")
             If sParte = "" Then
                 If iNum > 0 Then Exit For
             Else
@@ -534,19 +543,20 @@ Module telviRex_Comun
             End If
         End If
         sValorDevuelto = ""
-        Dim infoPc As New Process
-        infoPc.StartInfo.WindowStyle = ProcessWindowStyle.Minimized ' para que no muestre la consola
-        infoPc.StartInfo.CreateNoWindow = True
-        infoPc.StartInfo.FileName = sExe
-        infoPc.StartInfo.Arguments = sParametros ' comando que se ejecutara
-        ' Relative paths in sParametros resolve against the executable's folder.
-        infoPc.StartInfo.WorkingDirectory = My.Computer.FileSystem.GetParentPath(sExe)
-        infoPc.StartInfo.UseShellExecute = False
-        infoPc.StartInfo.ErrorDialog = False
-        infoPc.StartInfo.RedirectStandardOutput = True
-        infoPc.Start()
-        infoPc.WaitForExit()
-        sValorDevuelto = infoPc.StandardOutput.ReadToEnd
+        Using infoPc As New Process
+            infoPc.StartInfo.WindowStyle = ProcessWindowStyle.Minimized ' para que no muestre la consola
+            infoPc.StartInfo.CreateNoWindow = True
+            infoPc.StartInfo.FileName = sExe
+            infoPc.StartInfo.Arguments = sParametros ' comando que se ejecutara
+            ' Relative paths in sParametros resolve against the executable's folder.
+            infoPc.StartInfo.WorkingDirectory = My.Computer.FileSystem.GetParentPath(sExe)
+            infoPc.StartInfo.UseShellExecute = False
+            infoPc.StartInfo.ErrorDialog = False
+            infoPc.StartInfo.RedirectStandardOutput = True
+            infoPc.Start()
+            sValorDevuelto = infoPc.StandardOutput.ReadToEnd
+            infoPc.WaitForExit()
+        End Using
         ' Non-empty output is copied to the file only when the program did not write the file
         ' itself; empty output falls back to the file's content when boValorDevuelto is set.
         If Not sValorDevuelto = "" And Not sArchivoSalida = "" And boCrea_ArchivoSalida Then
@@ -905,39 +915,40 @@ ErrH:
             If modCFD.boMostrarProceso Then
                 modCFD.pfaProceso("Enviando correo electrónico a Sistema Fiscal", "Cargando datos del correo.", 0, True)
             End If
-            Dim oCorreo As New System.Net.Mail.MailMessage()
-            oCorreo.From = New System.Net.Mail.MailAddress("notificaciones@soporte-cfdi.example")
-            oCorreo.To.Add("soporte@soporte-cfdi.example")
-            oCorreo.Subject = sAsunto
-            oCorreo.IsBodyHtml = boHTML
-            oCorreo.Body = sMensaje
-            If sAdjuntos <> "" Then
-                ' Attachment paths are separated by "||"; empty entries are skipped.
-                Dim sArchivos() As String = Split(sAdjuntos, "||", -1, CompareMethod.Text)
-                Dim oAdjunto As System.Net.Mail.Attachment
-                For i As Long = 0 To sArchivos.LongCount - 1
-                    If sArchivos(i) <> "" Then
-                        oAdjunto = New System.Net.Mail.Attachment(sArchivos(i))
-                        oCorreo.Attachments.Add(oAdjunto)
-                    End If
-                Next
-            End If
-            If modCFD.boMostrarProceso Then
-                modCFD.pfaProceso("Enviando correo electrónico a Sistema Fiscal", "Cargando datos del correo.", 20, True)
-            End If
-            Dim oSmtp As New System.Net.Mail.SmtpClient()
-            oSmtp.UseDefaultCredentials = False
-            oSmtp.Credentials = New System.Net.NetworkCredential("notificaciones@soporte-cfdi.example", "<SMTP_PASSWORD>")
-            oSmtp.Port = 587
-            oSmtp.EnableSsl = True
-            oSmtp.Host = "smtp.gmail.com"
-            If modCFD.boMostrarProceso Then
-                modCFD.pfaProceso("Enviando correo electrónico a: " & oCorreo.To(0).ToString(), 40)
-            End If
-            oSmtp.Send(oCorreo)
-            If modCFD.boMostrarProceso Then
-                modCFD.pfaProceso("Correo elctrónico enviado a : " & oCorreo.To(0).ToString(), 100)
-            End If
+            Using oCorreo As New System.Net.Mail.MailMessage()
+                oCorreo.From = New System.Net.Mail.MailAddress("notificaciones@soporte-cfdi.example")
+                oCorreo.To.Add("soporte@soporte-cfdi.example")
+                oCorreo.Subject = sAsunto
+                oCorreo.IsBodyHtml = boHTML
+                oCorreo.Body = sMensaje
+                If sAdjuntos <> "" Then
+                    ' Attachment paths are separated by "||"; empty entries are skipped.
+                    Dim sArchivos() As String = Split(sAdjuntos, "||", -1, CompareMethod.Text)
+                    Dim oAdjunto As System.Net.Mail.Attachment
+                    For i As Long = 0 To sArchivos.LongCount - 1
+                        If sArchivos(i) <> "" Then
+                            oAdjunto = New System.Net.Mail.Attachment(sArchivos(i))
+                            oCorreo.Attachments.Add(oAdjunto)
+                        End If
+                    Next
+                End If
+                If modCFD.boMostrarProceso Then
+                    modCFD.pfaProceso("Enviando correo electrónico a Sistema Fiscal", "Cargando datos del correo.", 20, True)
+                End If
+                Dim oSmtp As New System.Net.Mail.SmtpClient()
+                oSmtp.UseDefaultCredentials = False
+                oSmtp.Credentials = New System.Net.NetworkCredential("notificaciones@soporte-cfdi.example", "<SMTP_PASSWORD>")
+                oSmtp.Port = 587
+                oSmtp.EnableSsl = True
+                oSmtp.Host = "smtp.gmail.com"
+                If modCFD.boMostrarProceso Then
+                    modCFD.pfaProceso("Enviando correo electrónico a: " & oCorreo.To(0).ToString(), 40)
+                End If
+                oSmtp.Send(oCorreo)
+                If modCFD.boMostrarProceso Then
+                    modCFD.pfaProceso("Correo elctrónico enviado a : " & oCorreo.To(0).ToString(), 100)
+                End If
+            End Using
             ' Keeps the 100% message on screen for 1.5 s before the progress window closes.
             Thread.Sleep(1500)
             gsTexto = "Progreso||Descargar"
@@ -1355,7 +1366,7 @@ ErrH:
             End If
             idx = idx + 1
         Loop
-        DecodeUTF8 = s
+        DecodeUTF8 = Left(s, Len(s) - 1)
     End Function
     Private Function Utf8Iso(ByVal vsStr As String)
         ' The innermost Replace runs first, so when two patterns overlap the one listed earlier
@@ -1403,7 +1414,7 @@ ErrH:
     End Function
     ''' <summary>Opens sArchivo with the program the system has for it.</summary>
     Public Sub pfw_Archivo_Abrir(ByVal sArchivo As String)
-        Process.Start(New ProcessStartInfo(sArchivo) With {.UseShellExecute = True})
+        Process.Start(New ProcessStartInfo(sArchivo) With {.UseShellExecute = True})?.Dispose()
     End Sub
 #End Region
 

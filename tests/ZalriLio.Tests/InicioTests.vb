@@ -54,4 +54,12 @@ Public Class IniTests
         Assert.NotEqual("", telviRex_Comun.pfwIni_Leer(sIni, "CFDI", "Sello_2"))
         Assert.Equal(sValor, telviRex_Comun.pfwIni_LeerGrupo(sIni, "CFDI", "Sello"))
     End Sub
+
+    <Fact>
+    Public Sub ValorMasCortoNoArrastraLasPartesDelAnterior()
+        Dim sIni As String = NuevoIni("[CFDI]")
+        Assert.True(telviRex_Comun.pfwIni_GuardarGrupo(sIni, "CFDI", "Sello", New String("x"c, 3000), 1000))
+        Assert.True(telviRex_Comun.pfwIni_GuardarGrupo(sIni, "CFDI", "Sello", "corto", 1000))
+        Assert.Equal("corto", telviRex_Comun.pfwIni_LeerGrupo(sIni, "CFDI", "Sello"))
+    End Sub
 End Class
