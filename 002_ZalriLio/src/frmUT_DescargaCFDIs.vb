@@ -613,7 +613,7 @@ Public Class frmUT_DescargaCFDIs
         End If
 
         ' Re-checked because the loops above pump messages and the browser reference can be
-        ' cleared at 929.
+        ' cleared by the error path at the end of this handler.
         If wbSAT Is Nothing Then Exit Sub
         If wbSAT.Url = New Uri("https://portalcfdi.facturaelectronica.sat.gob.mx/ConsultaEmisor.aspx") AndAlso wbSAT.Url <> New Uri(sUrl) Then
             Timer1.Enabled = False
@@ -1012,7 +1012,8 @@ Public Class frmUT_DescargaCFDIs
             Dim sCookieString As String = CookieReader.GetCookie(wbSAT.Url.ToString)
             Using wc As New WebClient()
 
-                ' Existing files are never overwritten or counted. They are still analysed at 1211.
+                ' Existing files are never overwritten or counted. They are still analysed by
+                ' subProcessResult.
                 If File.Exists(sArchivo) Then
                     subMensaje("El archivo " & sArchivo & " ya existe")
                 Else
@@ -1111,7 +1112,8 @@ Public Class frmUT_DescargaCFDIs
         wbSAT.Height = txLog.Top + wbSAT.Height
         wbSAT.Visible = True
 
-        ' Clearing the flag stops the post-login step at 870 from hiding the browser.
+        ' Clearing the flag stops the post-login step in wbSAT_DocumentCompleted from hiding the
+        ' browser.
         boWB_Captcha = False
         boWB_Activo = True
     End Sub
