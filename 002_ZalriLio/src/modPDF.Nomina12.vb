@@ -132,7 +132,7 @@ Partial Module modPDF
 			' with iC starting at 1 the "Version" label is never picked.
 			For iC As Int32 = 1 To 8
 
-				sValor = CStr(CStr(Choose(iC + 1, "Version", "Tipo de Nomina", "Fecha de Pago", "Fecha Inicial de Pago", "Fecha Final de Pago", "Número de Días Pagados", "Total de Percepciones", "Total de Deducciones", "Total de Otros Pagos")))
+				sValor = CStr(Choose(iC + 1, "Version", "Tipo de Nomina", "Fecha de Pago", "Fecha Inicial de Pago", "Fecha Final de Pago", "Número de Días Pagados", "Total de Percepciones", "Total de Deducciones", "Total de Otros Pagos"))
 
 				' Empty and "-" both mean absent. Such fields are skipped and the remaining pairs
 				' stay packed.
@@ -185,7 +185,7 @@ Partial Module modPDF
 
 			For iC As Int32 = 0 To 2
 
-				sValor = CStr(CStr(Choose(iC + 1, "CURP", "Registro Patronal", "RFC Patron Origen")))
+				sValor = CStr(Choose(iC + 1, "CURP", "Registro Patronal", "RFC Patron Origen"))
 
 				' An origin RFC made only of zeros is treated as absent.
 				If iC = 2 And aValores(iC) <> "" AndAlso Replace(aValores(iC), "0", "", 1, -1, CompareMethod.Text) = "" Then
@@ -210,7 +210,7 @@ Partial Module modPDF
 
 			For iC As Int32 = 0 To 1
 
-				sValor = CStr(CStr(Choose(iC + 1, "Origen del Recurso", "Monto Recurso Propio")))
+				sValor = CStr(Choose(iC + 1, "Origen del Recurso", "Monto Recurso Propio"))
 
 				If aValores(iC) <> "" And aValores(iC) <> "-" Then
 
@@ -288,10 +288,10 @@ Partial Module modPDF
 
 			For iC As Int32 = 0 To 17
 
-				sValor = CStr(CStr(Choose(iC + 1, "CURP", "Número de Seguridad Social", "Fecha Inicio Rel. Laboral", "Antigüedad", "Tipo de Contrato", _
+				sValor = CStr(Choose(iC + 1, "CURP", "Número de Seguridad Social", "Fecha Inicio Rel. Laboral", "Antigüedad", "Tipo de Contrato", _
 				  "Sindicalizado", "Tipo de Jornada", "Tipo de Régimen", "Número de Empleado", "Departamento", "Puesto", _
 				  "Riesgo de Puesto", "Periodicidad de Pago", "Banco", "Cuenta Bancaria", "Salario Base de Cotización (SDI IMSS)", "Salario Diario Integrado (ISR)", _
-				  "Clave Entidad Federativa")))
+				  "Clave Entidad Federativa"))
 
 				' A social security number made only of zeros is treated as absent.
 				If iC = 1 And aValores(iC) <> "" AndAlso Replace(aValores(iC), "0", "", 1, -1, CompareMethod.Text) = "" Then
@@ -568,7 +568,7 @@ Partial Module modPDF
 			' Fields alternate: even indexes are RfcLabora and odd ones are PorcentajeTiempo.
 			For iC As Int32 = 0 To aValores.Length - 1
 
-				sValor = CStr(CStr(Choose((iC Mod 2) + 1, "RfcLabora", "PorcentajeTiempo")))
+				sValor = CStr(Choose((iC Mod 2) + 1, "RfcLabora", "PorcentajeTiempo"))
 
 				If aValores(iC) <> "" And aValores(iC) <> "-" Then
 
@@ -656,8 +656,8 @@ Partial Module modPDF
 
 				For iC As Int32 = 0 To 4
 
-					sValor = CStr(CStr(Choose(iC + 1, "Total de Sueldos", "Total Separación - Indemnización", "Total Jubilación - Pensión Retiro", _
-					  "Total Gravado", "Total Exento")))
+					sValor = CStr(Choose(iC + 1, "Total de Sueldos", "Total Separación - Indemnización", "Total Jubilación - Pensión Retiro", _
+					  "Total Gravado", "Total Exento"))
 
 					' Only the retirement total, index 2, is optional; the other four are always
 					' listed.
@@ -690,7 +690,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 0 To 1
 
-					sValor = CStr(CStr(Choose(iC + 1, "Total Otras Deducciones", "Total Impuestos Retenidos")))
+					sValor = CStr(Choose(iC + 1, "Total Otras Deducciones", "Total Impuestos Retenidos"))
 
 					' This writes into the slots 4 to 7 left free above, which iNumDG already
 					' counts.
@@ -743,7 +743,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 2 To 5
 
-					sValor = CStr(CStr(Choose(iC, "", "Tipo Percepción", "Concepto", "Gravado", "Exento")))
+					sValor = CStr(Choose(iC, "", "Tipo Percepción", "Concepto", "Gravado", "Exento"))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -836,8 +836,8 @@ Partial Module modPDF
 					' Choose evaluates every argument before picking one. Both CDbl calls
 					' therefore run on every pass, including the label pass, so aValores(3) and
 					' aValores(4) must parse as numbers even to draw the label.
-					sValor = CStr(CStr(Choose(iC, "", "", "Total de Percepciones", pffNum(CDbl(aValores(3)), sMilesF & "6", 0), _
-					  pffNum(CDbl(aValores(4)), sMilesF & "6", 0))))
+					sValor = CStr(Choose(iC, "", "", "Total de Percepciones", pffNum(CDbl(aValores(3)), sMilesF & "6", 0), _
+					  pffNum(CDbl(aValores(4)), sMilesF & "6", 0)))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -877,7 +877,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 2 To 5
 
-					sValor = CStr(CStr(Choose(iC, "", "Tipo Deducción", "Concepto", "Importe", "Impuesto")))
+					sValor = CStr(Choose(iC, "", "Tipo Deducción", "Concepto", "Importe", "Impuesto"))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -1034,8 +1034,8 @@ Partial Module modPDF
 
 					' As above, Choose parses aValores(0) and aValores(1) on every pass. The first
 					' goes under Importe and the second under Impuesto.
-					sValor = CStr(CStr(Choose(iC, "", "", "Total de Deducciones", pffNum(CDbl(aValores(0)), sMilesF & "6", 0), _
-					  pffNum(CDbl(aValores(1)), sMilesF & "6", 0))))
+					sValor = CStr(Choose(iC, "", "", "Total de Deducciones", pffNum(CDbl(aValores(0)), sMilesF & "6", 0), _
+					  pffNum(CDbl(aValores(1)), sMilesF & "6", 0)))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -1083,7 +1083,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 2 To 5
 
-					sValor = CStr(CStr(Choose(iC, "", "Tipo Otro Pago", "Concepto", "Importe", "Subsidio Causado")))
+					sValor = CStr(Choose(iC, "", "Tipo Otro Pago", "Concepto", "Importe", "Subsidio Causado"))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -1255,7 +1255,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 3 To 4
 
-					sValor = CStr(CStr(Choose(iC, "", "", "Total de Otros Pagos", pffNum(dTotalOtrosPagos, sMilesF & "6", 0))))
+					sValor = CStr(Choose(iC, "", "", "Total de Otros Pagos", pffNum(dTotalOtrosPagos, sMilesF & "6", 0)))
 
 					dAx = dAnChdColumnaN(iC)
 
@@ -1317,7 +1317,7 @@ Partial Module modPDF
 
 							For iC3 As Int32 = 0 To 3
 
-								sValor = CStr(CStr(Choose(iC3 + 1, "Dias", "Tipo Horas", "Horas Extra", "Importe Pagado")))
+								sValor = CStr(Choose(iC3 + 1, "Dias", "Tipo Horas", "Horas Extra", "Importe Pagado"))
 
 								aDG(iNumDG) = sValor
 
@@ -1412,7 +1412,7 @@ Partial Module modPDF
 
 						For iC3 As Int32 = 0 To 1
 
-							sValor = CStr(CStr(Choose(iC3 + 1, "Valor Mercado", "Precio al Otorgarse")))
+							sValor = CStr(Choose(iC3 + 1, "Valor Mercado", "Precio al Otorgarse"))
 
 							aDG(iNumDG) = sValor
 							dValor = CDbl(aValores(iC3))
@@ -1460,8 +1460,8 @@ Partial Module modPDF
 
 			For iC As Int32 = 0 To aValores.Length - 1
 
-				sValor = CStr(CStr(Choose(iC + 1, "Total una Exhibición", "Total Parcialidad", "Monto Diario", _
-				  "Ingreso Acumulable", "Ingreso No Acumulable")))
+				sValor = CStr(Choose(iC + 1, "Total una Exhibición", "Total Parcialidad", "Monto Diario", _
+				  "Ingreso Acumulable", "Ingreso No Acumulable"))
 
 				' The first three amounts appear only when present and non-zero. Ingreso
 				' Acumulable and Ingreso No Acumulable, indexes 3 and 4, are always shown and must
@@ -1513,8 +1513,8 @@ Partial Module modPDF
 
 			For iC As Int32 = 0 To aValores.Length - 1
 
-				sValor = CStr(CStr(Choose(iC + 1, "Total Pagado", "Num. Años Servicio", "Ultimo Sueldo Mens. Ord.", _
-				  "Ingreso Acumulable", "Ingreso No Acumulable")))
+				sValor = CStr(Choose(iC + 1, "Total Pagado", "Num. Años Servicio", "Ultimo Sueldo Mens. Ord.", _
+				  "Ingreso Acumulable", "Ingreso No Acumulable"))
 
 				If aValores(iC) <> "" And aValores(iC) <> "-" Then
 
@@ -1572,7 +1572,7 @@ Partial Module modPDF
 
 				For iC As Int32 = 0 To aValores.Length - 1
 
-					sValor = CStr(CStr(Choose(iC + 1, "Saldo A Favor", "Año", "Remanente Saldo a Favor")))
+					sValor = CStr(Choose(iC + 1, "Saldo A Favor", "Año", "Remanente Saldo a Favor"))
 
 					If aValores(iC) <> "" And aValores(iC) <> "-" Then
 						aDG(iNumDG) = sValor
@@ -1632,7 +1632,7 @@ Partial Module modPDF
 
 					For iC2 As Int32 = 0 To 2
 
-						sValor = CStr(CStr(Choose(iC2 + 1, "Dias de Incapacidad", "Tipo de Incapacidad", "Importe Monetario")))
+						sValor = CStr(Choose(iC2 + 1, "Dias de Incapacidad", "Tipo de Incapacidad", "Importe Monetario"))
 
 						If aValores(iC2 + iC) <> "" And aValores(iC2 + iC) <> "-" Then
 
