@@ -185,8 +185,8 @@ Public Class frmUT_DescargaCFDIs
 
             If txLog.Width <> 723 Then txLog.Width = 723
             If wbSAT IsNot Nothing Then
-                wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
-                wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+                wbSAT.Width = Panel1.Width - wbSAT.Left - txLog.Left
+                wbSAT.Height = Panel1.Top - wbSAT.Top - 5
             End If
 
             subAutenticar()
@@ -218,17 +218,17 @@ Public Class frmUT_DescargaCFDIs
     End Sub
 
     Private Sub frmUT_DescargaCFDIs_Resize(sender As Object, e As EventArgs) Handles Me.Resize
-        txLog.Height = CInt(Panel1.Top - txLog.Top - 5)
+        txLog.Height = Panel1.Top - txLog.Top - 5
 
         If boWB_Activo Or boWB_Captcha Then
             If txLog.Width <> 723 Then txLog.Width = 723
 
             If wbSAT IsNot Nothing Then
-                wbSAT.Width = CInt(Panel1.Width - wbSAT.Left - txLog.Left)
-                wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+                wbSAT.Width = Panel1.Width - wbSAT.Left - txLog.Left
+                wbSAT.Height = Panel1.Top - wbSAT.Top - 5
             End If
         Else
-            txLog.Width = CInt(Panel1.Width - txLog.Left * 2)
+            txLog.Width = Panel1.Width - txLog.Left * 2
         End If
     End Sub
 
@@ -559,7 +559,7 @@ Public Class frmUT_DescargaCFDIs
             wbSAT.Left = cmdDescargar.Left + cmdDescargar.Width + 20
             wbSAT.Top = cmdDescargar.Top
             wbSAT.Width = 930
-            wbSAT.Height = CInt(Panel1.Top - wbSAT.Top - 5)
+            wbSAT.Height = Panel1.Top - wbSAT.Top - 5
             wbSAT.Visible = True
 
         Else
