@@ -644,8 +644,7 @@ Partial Module modPDF
                     s_40 = TituloDoc
                     sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                     sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
-                    If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
-                    s_40 = s_40 + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(CLng(sFolio_Fact), "000")
+                    s_40 = s_40 + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(lFolio_Fact, "000")
                     ya = pfPDF_Impresion_CamposAbajo(s, s_40, xa, y, anchoDatos, alto,
                                                         2, 2, 2,
                                                         xgrafico, xgraficoCopia, oFuenteFecha, fuente,
@@ -887,8 +886,7 @@ Partial Module modPDF
                 s = TituloDoc
                 sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                 sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
-                If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
-                s_40 = IIf(sSerie_Fact <> "", sSerie_Fact & "-", "") & Format(CLng(sFolio_Fact), "000")
+                s_40 = IIf(sSerie_Fact <> "", sSerie_Fact & "-", "") & Format(lFolio_Fact, "000")
                 rectangulo = New XRect(xa, y, anchoDatos, alto)
                 xgrafico.DrawRectangle(bColor, rectangulo)
                 xgrafico.DrawString(s, oFuenteFecha, XBrushes.Black, rectangulo, XStringFormats.Center)
@@ -1117,8 +1115,7 @@ Partial Module modPDF
                         xa = anchoCampo
                         sSerie_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "serie", ""))
                         sFolio_Fact = (pfwIni_Leer(sArchivoIni, "EMISOR", "folio", ""))
-                        If sFolio_Fact = "" Or Not IsNumeric(sFolio_Fact) Then sFolio_Fact = "1"
-                        s = TituloDoc + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(CLng(sFolio_Fact), "000")
+                        s = TituloDoc + "  " + (If(sSerie_Fact <> "", sSerie_Fact & "-", "")) + Format(lFolio_Fact, "000")
                         pfPDF_Impresion_CamposDer("Folio de Control Interno:", s, xa, ya, (x / 2), alto,
                                                 2, 1, 2,
                                                 xgrafico, xgraficoCopia, oFuenteFecha, fuente,
