@@ -896,11 +896,11 @@ ERR_Proceso:
                     ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf customCertValidation)
                 Else
 
-                    If (currentProtocol And SecurityProtocolType.Ssl3) <> SecurityProtocolType.Ssl3 Then
-                        pfwIni_Guardar(sArchivoIni, sGrupo, "Proceso", "Aplicando Protocolos SSL3 & TLS")
+                    If (currentProtocol And SecurityProtocolType.Tls12) <> SecurityProtocolType.Tls12 Then
+                        pfwIni_Guardar(sArchivoIni, sGrupo, "Proceso", "Aplicando Protocolos TLS")
                         If sSecurityProtocolMod = "Si" Then
                             sError = "Error al modificar el protocolo de seguridad de .Net"
-                            ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls
+                            ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls12
                             sNomAlt = "Recargar"
                         End If
                     End If
