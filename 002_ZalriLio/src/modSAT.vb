@@ -16,10 +16,10 @@ Module modSAT
         sTotal = pfwIni_Leer(sArchivoIni, "Datos", "Total", "")
         sUUID = pfwIni_Leer(sArchivoIni, "Datos", "UUID", "")
         Try
-            ' Narrows the process-wide protocol to TLS 1.2 alone, but only when TLS 1.2 is already
-            ' among the enabled flags. Otherwise the setting is left unchanged.
-            If (ServicePointManager.SecurityProtocol And SecurityProtocolType.Tls12) <> 0 Then
-                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            ' Adds TLS 1.2 to the process-wide protocols when it is not already among the enabled
+            ' flags. Otherwise the setting is left unchanged.
+            If (ServicePointManager.SecurityProtocol And SecurityProtocolType.Tls12) = 0 Then
+                ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
             End If
             ' This callback is process-wide. It accepts a server certificate only when there are
             ' no SSL policy errors.
