@@ -421,10 +421,8 @@ namespace DALTANEX
 				string timbreNomArchivo = M.ChangeExtension(xmlNomArchivo, "CFDI");
 				try
 				{
-                    // Stamping runs asynchronously and this method returns true right away. Only
-                    // the branch where API_KEY equals the literal sends a request; any other key
-                    // returns without sending. Exceptions raised later inside the callback do not
-                    // reach this try block.
+                    // Stamping runs asynchronously and this method returns true right away.
+                    // Exceptions raised later inside the callback do not reach this try block.
                     CFDI_Timbrado_Async(IdCFDI, comprobante, API_KEY, true, xmlString, timbreNomArchivo, xmlUbicTemp, xmlTemp,
                                                       archivoTemp, schemaCFDI, complementos, complementoXML, xmlNomArchivo, ini, agregarTFD, null);
                     proceso.Close();
@@ -1798,16 +1796,15 @@ namespace DALTANEX
         {
             try
             {
-                if (API_KEY == "YOUR_API_KEY")
-                {
-                    SELBEVIO.AdvansAsync.Timbrar_3(comprobante.Emisor.Rfc, API_KEY, xmlString)
+                // This key stamps through Timbrar_3 and any other key through Timbrar_4.
+                (API_KEY == "YOUR_API_KEY" ? SELBEVIO.AdvansAsync.Timbrar_3(comprobante.Emisor.Rfc, API_KEY, xmlString)
+                                           : SELBEVIO.AdvansAsync.Timbrar_4(comprobante.Emisor.Rfc, API_KEY, xmlString))
                         .Then((timbre) =>
                         {
                             File.WriteAllText(M.Combine(xmlUbicTemp, timbreNomArchivo), timbre);
                             DateTime fTimbrado;
                             CFDI_CargarTimbreFiscalDigital(comprobante, timbre, schemaCFDI, complementos, complementoXML, xmlString, xmlNomArchivo, timbreNomArchivo, xmlUbicTemp, xmlTemp, archivoTemp, ini, agregarTFD, fProceso, out fTimbrado);
                         });
-                }
             }
             catch (Exception ex)
             {

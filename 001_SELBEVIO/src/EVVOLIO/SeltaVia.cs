@@ -2723,14 +2723,12 @@ namespace EVVOLIO
         {
             try
             {
-                // Only this key starts a request here; with any other key the method returns
-                // without stamping.
-                if (API_KEY == "<API_KEY_SERVIDOR_3>")
-                {
-                    // The continuation runs when the request completes, after this method has
-                    // returned. Exceptions raised inside it are not caught by the catch below, and
-                    // IdCFDI is not used.
-                    AdvansAsync.Timbrar_3(comprobante.Emisor.Rfc, API_KEY, xmlString)
+                // This key stamps through Timbrar_3 and any other key through Timbrar_4. The
+                // continuation runs when the request completes, after this method has returned.
+                // Exceptions raised inside it are not caught by the catch below, and IdCFDI is
+                // not used.
+                (API_KEY == "<API_KEY_SERVIDOR_3>" ? AdvansAsync.Timbrar_3(comprobante.Emisor.Rfc, API_KEY, xmlString)
+                                                   : AdvansAsync.Timbrar_4(comprobante.Emisor.Rfc, API_KEY, xmlString))
                         .Then(timbre =>
                              {
                                  File.WriteAllText(Path.Combine(xmlUbicTemp, timbreNomArchivo), timbre);
@@ -2740,7 +2738,6 @@ namespace EVVOLIO
                                                                 xmlNomArchivo, timbreNomArchivo, xmlUbicTemp, xmlTemp, archivoTemp, ini, fProceso,
                                                                 out DateTime fechaTimbrado);
                              });
-                }
             }
             catch (Exception excep)
             {
