@@ -242,6 +242,8 @@ Partial Module modPDF
                         xlsAplic.Cells(lRenglon, lColumna + 7 + (lColumna - 1)).Value = lColumna
                         xlsAplic.Cells(lRenglon, lColumna + 8 + (lColumna - 1)).Value = "-"
                     Next
+                    ' The header row just written, columns 8 (H) to 23 (W).
+                    sNumero = "H" & lRenglon & ":W" & lRenglon
                     xlsAplic.Range(sNumero).Select
                     ' Borders(9) is the bottom edge; -4105 is the automatic colour.
                     With xlsAplic.Selection.Borders(9)
@@ -284,6 +286,8 @@ Partial Module modPDF
                         xlsAplic.Cells(lRenglon, lColumna + 9 + (lColumna - 1)).Value = lColumna + 16
                         xlsAplic.Cells(lRenglon, lColumna + 10 + (lColumna - 1)).Value = "-"
                     Next
+                    ' The header row just written, columns 10 (J) to 19 (S).
+                    sNumero = "J" & lRenglon & ":S" & lRenglon
                     xlsAplic.Range(sNumero).Select
                     With xlsAplic.Selection.Borders(9)
                         .LineStyle = 1
@@ -326,8 +330,9 @@ Partial Module modPDF
         Dim lIndex As Long
         Dim lTotConcep As Long
 
+        ' Records hold 9 fields each, field k of record i at k + 9*i (as the caller loads them).
         ' Fewer than two full lines leaves nothing to spread onto.
-        If UBound(aConceptos) < 12 Then Exit Sub
+        If UBound(aConceptos) < 18 Then Exit Sub
         ' Matches are exact, case-sensitive comparisons of whole elements, tried in this order of
         ' spellings.
         iConcepto = Array.IndexOf(aConceptos, "COMISION")
@@ -344,48 +349,51 @@ Partial Module modPDF
         If iConcepto = -1 Then Exit Sub
 
         'Registro en que se encuentra
-        ReDim aConcepto(UBound(aConceptos) - 6)
+        ReDim aConcepto(UBound(aConceptos) - 9)
         aConcepto(0) = aConceptos(0)
-        ' Integer division turns the matched element's index into its record number. Index 9
-        ' (record 1, field 3) gives 9 \ 6 = 1. This holds for a match in fields 1 to 5; index 6k+6
+        ' Integer division turns the matched element's index into its record number. Index 13
+        ' (record 1, field 4) gives 13 \ 9 = 1. This holds for a match in fields 1 to 8; index 9k+9
         ' would map to record k+1.
-        lIndex = iConcepto \ 6
+        lIndex = iConcepto \ 9
         iConcepto = lIndex
 
         lConcepto = 0
-        lTotConcep = UBound(aConceptos) \ 6
+        lTotConcep = UBound(aConceptos) \ 9
 
         dTotComision = 0
         For x = 0 To lTotConcep - 1
             If iConcepto = x Then
             Else
-                dTotComision += aConceptos(6 + (6 * x))
+                dTotComision += aConceptos(6 + (9 * x))
             End If
         Next
 
         For x = 0 To lTotConcep - 1
             If iConcepto = x Then
             Else
-                aConcepto(1 + (lConcepto * 6)) = aConceptos(1 + (x * 6))
-                aConcepto(2 + (lConcepto * 6)) = aConceptos(2 + (x * 6))
-                aConcepto(3 + (lConcepto * 6)) = aConceptos(3 + (x * 6))
-                aConcepto(4 + (lConcepto * 6)) = aConceptos(4 + (x * 6))
+                aConcepto(1 + (lConcepto * 9)) = aConceptos(1 + (x * 9))
+                aConcepto(2 + (lConcepto * 9)) = aConceptos(2 + (x * 9))
+                aConcepto(3 + (lConcepto * 9)) = aConceptos(3 + (x * 9))
+                aConcepto(4 + (lConcepto * 9)) = aConceptos(4 + (x * 9))
+                aConcepto(7 + (lConcepto * 9)) = aConceptos(7 + (x * 9))
+                aConcepto(8 + (lConcepto * 9)) = aConceptos(8 + (x * 9))
+                aConcepto(9 + (lConcepto * 9)) = aConceptos(9 + (x * 9))
 
                 ' The commission is spread in proportion to each line's amount. With other amounts
                 ' 100 and 300 and a commission of 40, the shares are 10 and 30, giving 110 and
                 ' 330. If the other amounts total 0, Double division gives NaN or infinity, not an
                 ' error.
-                dImporte = aConceptos(6 + (x * 6)) / dTotComision
-                dImporte = dImporte * aConceptos(6 + (iConcepto * 6))
+                dImporte = aConceptos(6 + (x * 9)) / dTotComision
+                dImporte = dImporte * aConceptos(6 + (iConcepto * 9))
 
                 ' Math.Round defaults to rounding half to even.
-                aConcepto(6 + (lConcepto * 6)) = Math.Round(aConceptos(6 + (x * 6)) + dImporte, 6)
+                aConcepto(6 + (lConcepto * 9)) = Math.Round(aConceptos(6 + (x * 9)) + dImporte, 6)
 
                 ' Field 1 is the quantity, so the share is divided per unit before being added to
                 ' the unit price in field 5. A share of 10 on a quantity of 2 raises the price by
                 ' 5.
-                dImporte = dImporte / aConceptos(1 + (x * 6))
-                aConcepto(5 + (lConcepto * 6)) = Math.Round(aConceptos(5 + (x * 6)) + dImporte, 6)
+                dImporte = dImporte / aConceptos(1 + (x * 9))
+                aConcepto(5 + (lConcepto * 9)) = Math.Round(aConceptos(5 + (x * 9)) + dImporte, 6)
                 lConcepto += 1
             End If
         Next
