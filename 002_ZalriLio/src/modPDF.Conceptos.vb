@@ -397,6 +397,7 @@ Partial Module modPDF
         If iFormato = 57 Then
             ' Runs on the loaded rows before anything is drawn or totalled.
             pfPDF_Comision(aExportCtas)
+            iCnt = UBound(aExportCtas) \ 9
         End If
         Dim boPorCuentaTerceros As Boolean = (pfwIni_Leer(sArchivoIni, "CONCEPTO", "PorCuentaTerceros", "") = "Si")
 

@@ -320,7 +320,7 @@ Partial Module modPDF
     End Sub
 
     'Sumar la comisión para que vaya en concepto pero no en la misma columna
-    Private Sub pfPDF_Comision(aConceptos() As String)
+    Private Sub pfPDF_Comision(ByRef aConceptos() As String)
         Dim x As Long
         Dim iConcepto As Long
         Dim dTotComision As Double
