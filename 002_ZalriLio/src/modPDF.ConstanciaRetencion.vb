@@ -249,11 +249,11 @@ Partial Module modPDF
         dTop += dAlto
 
         ' When both columns end level (within 0.01 pt), two spacing units are added before the
-        ' next section; otherwise one.
+        ' next section; otherwise one, below the lower of the two columns.
         If Math.Abs(dAltoD - dTop) < 0.01 Then
             dTop = dAltoD + font.Height * dEspaciado * 2
         Else
-            dTop += font.Height * dEspaciado
+            dTop = Math.Max(dAltoD, dTop) + font.Height * dEspaciado
         End If
 
         dTop += font.Height
