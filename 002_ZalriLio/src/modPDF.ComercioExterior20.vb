@@ -53,13 +53,13 @@ Partial Module modPDF
         '**********************************************
         sNomGrupo = "Datos del Complemento Comercio Exterior Versión 2.0"
         'Calcula el número de renglones para poder rectangulo.
-        dTamRec2 = 4
-        'Emisor y Receptor son 5 renglones, mas 1 para dejar espacio.
+        dTamRec2 = 8
+        'Titulo, 3 renglones de campos y Observaciones son 9 renglones, mas 1 para dejar espacio.
         dTamRec2 = dTamRec2 + 1
         'Agrega el renglon del RFC.
         If dTamRec2 > 2 Then
-            ' The condition is always true here, so the estimate is always 6 rows. With
-            ' dEspRenglon 15, the header needs 90 pt of free space.
+            ' The condition is always true here, so the estimate is always 10 rows. With
+            ' dEspRenglon 15, the header needs 150 pt of free space.
             dTamRec2 = dTamRec2 + 1
         End If
         'Comprueba si el espacio en dUbicy más los renglones calculados hacia abajo, se pasan de
