@@ -172,6 +172,9 @@ Partial Module modPDF
 
 			pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 			  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+			' pfPDF_Nomina_Impresion may start a new page and replace gfx, so tf is rebuilt
+			' after each call.
+			tf = New XTextFormatter(gfx)
 
 			dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -271,6 +274,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+				tf = New XTextFormatter(gfx)
 
 			End If
 
@@ -553,6 +557,7 @@ Partial Module modPDF
 				' The column count passed here must match the width computed for dAx.
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, CInt(IIf(boNoIncapacidad, 3, 4)), sError)
+				tf = New XTextFormatter(gfx)
 
 				dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -610,6 +615,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+				tf = New XTextFormatter(gfx)
 
 				dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -728,6 +734,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+				tf = New XTextFormatter(gfx)
 
 				' Both detail tables start at this height. Perceptions go on the left half, then
 				' dUbicY is moved back here to draw deductions on the right half.
@@ -1369,11 +1376,13 @@ Partial Module modPDF
 
 									pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 									  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+									tf = New XTextFormatter(gfx)
 
 								Else
 
 									pfPDF_Nomina_Impresion2(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 									  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+									tf = New XTextFormatter(gfx)
 								End If
 
 							End If
@@ -1441,6 +1450,7 @@ Partial Module modPDF
 
 							pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 							  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+							tf = New XTextFormatter(gfx)
 
 						End If
 
@@ -1499,6 +1509,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 4, sError)
+				tf = New XTextFormatter(gfx)
 
 				dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -1552,6 +1563,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 3, sError)
+				tf = New XTextFormatter(gfx)
 
 				dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -1603,6 +1615,7 @@ Partial Module modPDF
 
 					pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 					  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 3, sError)
+					tf = New XTextFormatter(gfx)
 
 					dUbicY += (font.Height * dEspaciado * 1.5)
 
@@ -1694,6 +1707,7 @@ Partial Module modPDF
 
 				pfPDF_Nomina_Impresion(aDG, iNumDG, pdfDoc, pdfPagina, gfx, gfxPrev, brushFondo, font, fontB, _
 				  dUx, dUbicY, dIniIzq, dYRec, dPieY, dAnchoMax, dAx, dEspaciadoLabel, iLetra, fFact, sManejoEM, iFormato, 3, sError)
+				tf = New XTextFormatter(gfx)
 
 				dUbicY += (font.Height * dEspaciado * 1.5)
 
