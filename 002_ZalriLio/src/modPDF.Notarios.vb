@@ -236,10 +236,9 @@ Partial Module modPDF
                         sDatos = aDatosAdd1(i2)
                     End If
                     If i2 = i + 5 Then
-                        ' A share of "50.00" prints as "50 %", while "33.33" prints as "33.33 %".
-                        ' A share shorter than three characters gives Mid a start below 1, which
-                        ' raises an error.
-                        If Mid(sDatos, sDatos.Length - 2, 3) = ".00" Then
+                        ' A share of "50.00" prints as "50 %", while "33.33" prints as "33.33 %"
+                        ' and "50" as "50 %".
+                        If Right(sDatos, 3) = ".00" Then
                             sDatos = Mid(sDatos, 1, sDatos.Length - 3)
                         End If
                         sDatos = sDatos & " %"
@@ -316,7 +315,7 @@ Partial Module modPDF
                         sDatos = aDatosAdd1(i2)
                     End If
                     If i2 = i + 5 Then
-                        If Mid(sDatos, sDatos.Length - 2, 3) = ".00" Then
+                        If Right(sDatos, 3) = ".00" Then
                             sDatos = Mid(sDatos, 1, sDatos.Length - 3)
                         End If
                         sDatos = sDatos & " %"
